@@ -1,0 +1,176 @@
+Imports ClassHasForum.HasForum
+''' <summary>
+''' Stores and reads forums in table_forum, keyed by ForumRoutHeading.
+''' </summary>
+Public Class MyForum
+
+    ''' <summary>
+    ''' Stored by member name and parsed back case-insensitively. Renaming a member stops rows
+    ''' already stored under the old name from parsing.
+    ''' </summary>
+    Public Enum ForumVisibleToEnum
+        EveryOne
+        SiteMembers
+        Connected
+        Followers
+        OnlyMe
+    End Enum
+    ''' <summary>
+    ''' Stored by name like ForumVisibleToEnum; Get_Forum parses the Status column with this enum.
+    ''' </summary>
+    Public Enum ForumStatusEnum
+        Active
+        Closed
+        ActiveByAdmin
+        ClosedByAdmin
+        SuspendedByAdmin
+    End Enum
+
+    Public Structure StructureForum
+        Dim ForumRoutHeading As String
+        Dim ForumName As String
+        Dim Drescption As String
+        Dim Board As String
+        Dim UserName As String
+        Dim VisibleTo As ForumVisibleToEnum
+        Dim Status As ForumStatusEnum
+        Dim CreateDate As Date
+        Dim Result As Boolean
+        Dim Sys_Error_Num As String
+        Dim Sys_Error_message As String
+        Dim My_Error_Num As String
+        Dim My_Error_message As String
+    End Structure
+    ''' <summary>
+    ''' VisibleTo is stored as given. Get_Forum can only read it back if it names a
+    ''' ForumVisibleToEnum member. No status is written here.
+    ''' </summary>
+    Public Shared Function Create_Forum(forumName As String, Drescption As String, Board As String, UserName As String, VisibleTo As String, DBCS As String) As StructureForum
+        Dim MYReturn As New StructureForum
+        If Trim(UserName) = "" Then
+            UserName = "Guest"
+        End If
+        If Trim(forumName) = "" Then
+            MYReturn.Result = False
+            MYReturn.My_Error_message = " ForumName Cannot be blank. "
+            Return MYReturn
+        End If
+
+        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcon As SqlClient.SqlConnection
+        Dim MyReader As SqlClient.SqlDataReader
+
+        ' Same route rule as custom pages: "Help Desk" becomes "Help-Desk".
+        Dim ForumRoutHeading As String = forumName.Trim().Replace(" ", "-")
+        sqlcon = New SqlClient.SqlConnection(DBCS)
+        Sqlstring = sqlcon.CreateCommand
+        Sqlstring.CommandText = "insert into table_forum (ForumRoutHeading, ForumName, Drescption, board, VisibleTo, CreateDate, username ) values(@ForumRoutHeading, @ForumName, @Drescption, @Board, @VisibleTo, @CreateDate, @UserName)"
+        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", ForumRoutHeading)
+        Sqlstring.Parameters.AddWithValue("@ForumName", forumName.Trim)
+        ' Drescption is trimmed directly, so it must not be Nothing.
+        Sqlstring.Parameters.AddWithValue("@Drescption", Drescption.Trim)
+        Sqlstring.Parameters.AddWithValue("@Board", If(Board, ""))
+        Sqlstring.Parameters.AddWithValue("@VisibleTo", If(VisibleTo, ""))
+        Sqlstring.Parameters.AddWithValue("@CreateDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
+        Sqlstring.Parameters.AddWithValue("@UserName", UserName)
+        ' There is no Try here, so database errors reach the caller before any activity or wall
+        ' post is written.
+        sqlcon.Open()
+        MyReader = Sqlstring.ExecuteReader
+        MYReturn.Result = True
+        MYReturn.ForumRoutHeading = ForumRoutHeading
+        MyReader.Close()
+        sqlcon.Close()
+        Dim ActivityType As String = "Forum"
+        Dim ActivityText As String = "New Forum Created by " & UserName
+        MyActivity.Create_Activity(UserName, ActivityType, ForumRoutHeading, ActivityText, DBCS, "Information")
+        ' The wall post links to the new forum by its route and uses the untrimmed forum name as
+        ' its heading.
+        MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, forumName, Drescption, "~/forum/" & ForumRoutHeading, "", UserName, 0, DBCS)
+        Return MYReturn
+    End Function
+
+   
+    ''' <summary>
+    ''' Reads one forum by route. Result is False when no row matches. CreateDate is not read back.
+    ''' </summary>
+    Public Shared Function Get_Forum(ForumRoutHeading As String, DBCS As String) As StructureForum
+        Dim MYReturn As New StructureForum
+        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcon As SqlClient.SqlConnection
+        Dim MyReader As SqlClient.SqlDataReader
+        sqlcon = New SqlClient.SqlConnection(DBCS)
+        Sqlstring = sqlcon.CreateCommand
+        Sqlstring.CommandText = "select * from table_forum where ForumRoutHeading=@ForumRoutHeading"
+        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
+        sqlcon.Open()
+        MyReader = Sqlstring.ExecuteReader
+        If MyReader.HasRows Then
+            MyReader.Read()
+            MYReturn.Result = True
+            MYReturn.ForumRoutHeading = MyReader("ForumRoutHeading")
+            MYReturn.ForumName = MyReader("ForumName")
+            MYReturn.Drescption = MyReader("Drescption")
+            MYReturn.Board = MyReader("Board")
+            MYReturn.UserName = MyReader("UserName")
+            ' An empty or unknown name in VisibleTo or Status makes Enum.Parse throw.
+            MYReturn.VisibleTo = [Enum].Parse(GetType(ForumVisibleToEnum), MyReader("VisibleTo"), True)
+            MYReturn.Status = [Enum].Parse(GetType(ForumStatusEnum), MyReader("Status"), True)
+        Else
+            MYReturn.Result = False
+        End If
+        MyReader.Close()
+        sqlcon.Close()
+        Return MYReturn
+    End Function
+    ''' <summary>
+    ''' Result is True even when no forum matched. The open is outside Try, so a failure there
+    ''' reaches the caller.
+    ''' </summary>
+    Public Shared Function SetVisibleTo_Forum(ForumRoutHeading As String, VisibleTo As ForumVisibleToEnum, DBCS As String) As StructureForum
+        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcon As SqlClient.SqlConnection
+        Dim MyReader As SqlClient.SqlDataReader
+        Dim MYReturn As New StructureForum
+        sqlcon = New SqlClient.SqlConnection(DBCS)
+        Sqlstring = sqlcon.CreateCommand
+        Sqlstring.CommandText = "Update table_forum set VisibleTo=@VisibleTo where ForumRoutHeading=@ForumRoutHeading"
+        Sqlstring.Parameters.AddWithValue("@VisibleTo", VisibleTo.ToString)
+        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
+        sqlcon.Open()
+        Try
+            MyReader = Sqlstring.ExecuteReader
+            MyReader.Close()
+            sqlcon.Close()
+            MYReturn.Result = True
+        Catch ex As Exception
+            MYReturn.Result = False
+        End Try
+        Return MYReturn
+    End Function
+    ''' <summary>
+    ''' Same contract as SetVisibleTo_Forum; the status is stored by enum name.
+    ''' </summary>
+    Public Shared Function SetStatus_Forum(ForumRoutHeading As String, Status As ForumStatusEnum, DBCS As String) As StructureForum
+        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcon As SqlClient.SqlConnection
+        Dim MyReader As SqlClient.SqlDataReader
+        Dim MYReturn As New StructureForum
+        sqlcon = New SqlClient.SqlConnection(DBCS)
+        Sqlstring = sqlcon.CreateCommand
+        Sqlstring.CommandText = "Update table_forum set status=@Status where ForumRoutHeading=@ForumRoutHeading"
+        Sqlstring.Parameters.AddWithValue("@Status", Status.ToString)
+        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
+        sqlcon.Open()
+        Try
+            MyReader = Sqlstring.ExecuteReader
+            MyReader.Close()
+            sqlcon.Close()
+            MYReturn.Result = True
+        Catch ex As Exception
+            MYReturn.Result = False
+        End Try
+        Return MYReturn
+    End Function
+
+End Class
