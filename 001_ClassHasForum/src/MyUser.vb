@@ -257,7 +257,7 @@ Public Class MyUser
                 Dim con As New SqlConnection(DBCS)
                 Dim cmd As SqlCommand = con.CreateCommand()
                 con.Open()
-                cmd.CommandText = "update table_userinfo set EmailVerified='" & "Yes" & "', AccountStatus='" & "Verified" & "' where username=@UserName"
+                cmd.CommandText = "update table_user set EmailVerified='" & "Yes" & "', AccountStatus='" & "Verified" & "' where username=@UserName"
                 AddParameter(cmd, "@UserName", Username)
                 Dim dr As SqlDataReader = cmd.ExecuteReader()
                 dr.Close()
@@ -306,7 +306,7 @@ Public Class MyUser
             Dim con As New SqlConnection(DBCS)
             Dim cmd As SqlCommand = con.CreateCommand()
             con.Open()
-            cmd.CommandText = "update table_userinfo set EmailVcode=@EmailVcode where username=@UserName"
+            cmd.CommandText = "update table_user set EmailVcode=@EmailVcode where username=@UserName"
             AddParameter(cmd, "@EmailVcode", CStr(vcode))
             AddParameter(cmd, "@UserName", username)
             Dim dr As SqlDataReader = cmd.ExecuteReader()
@@ -358,7 +358,7 @@ Public Class MyUser
         Dim con As New SqlConnection(DBCS)
         Dim cmd As SqlCommand = con.CreateCommand()
         con.Open()
-        cmd.CommandText = "select * from table_userinfo where (email=@Email) or (username=@UserName)"
+        cmd.CommandText = "select * from table_user where (email=@Email) or (username=@UserName)"
         AddParameter(cmd, "@Email", Email)
         AddParameter(cmd, "@UserName", UserName)
         Dim dr As SqlDataReader = cmd.ExecuteReader()

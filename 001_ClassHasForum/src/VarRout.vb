@@ -148,6 +148,9 @@ Public Class RoutCustomPage
         Return Nothing
     End Function
 End Class
+Public Interface RoutSiteHomeInterface
+    Inherits System.Web.IHttpHandler
+End Interface
 ''' <summary>
 ''' Takes no route value. The target page, including the install page, must implement
 ''' RoutSiteHomeInterface or Nothing is returned.

@@ -600,7 +600,7 @@ Public Class Forum
         Dim cmd As SqlCommand = cn.CreateCommand()
         ' Result is True whenever the update runs without an exception, even if it matched no row.
         ' The UserId argument is not used in the update.
-        cmd.CommandText = "Update table_forum set VisibleTo='" & VisibleTo.ToString & "' where ForumID=@ForumID"
+        cmd.CommandText = "Update table_forum set VisibleTo='" & VisibleTo.ToString & "' where Forum_ID=@ForumID"
         cmd.Parameters.AddWithValue("@ForumID", ForumID)
         cn.Open()
         Try
@@ -622,7 +622,7 @@ Public Class Forum
         Dim cmd As SqlCommand = cn.CreateCommand()
         ' Status is written by name, e.g. "ClosedByAdmin". Result only reports that no exception
         ' occurred.
-        cmd.CommandText = "Update table_forum set status='" & Status.ToString & "' where ForumID=@ForumID"
+        cmd.CommandText = "Update table_forum set status='" & Status.ToString & "' where Forum_ID=@ForumID"
         cmd.Parameters.AddWithValue("@ForumID", ForumID)
         cn.Open()
         Try

@@ -232,17 +232,17 @@ Public Class UserRelation
             Else    ' First Id changed with json second id
                 If FollowAction = FollowerActionEnum.Follow Then
                     ' json or current user chose follow action
-                    ' db value which is json user making to follow current user because i already follow him
+                    ' The row is seen from the other member, so the caller's follow is stored as Follower.
                     If GetUserRelation.FollowStatus = FollowStatusEnum.Follower Or GetUserRelation.FollowStatus = FollowStatusEnum.Connected Then
                         Cmd.CommandText = "Update Table_userRelation set FollowStatus='" & FollowStatusEnum.Connected.ToString & "', Date_Follow='" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "' where (RelationID='" & GetUserRelation.RelationID & "')"
                     Else
-                        Cmd.CommandText = "Update Table_userRelation set FollowStatus='" & FollowStatusEnum.Following.ToString & "', Date_Follow='" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "' where (RelationID='" & GetUserRelation.RelationID & "')"
+                        Cmd.CommandText = "Update Table_userRelation set FollowStatus='" & FollowStatusEnum.Follower.ToString & "', Date_Follow='" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "' where (RelationID='" & GetUserRelation.RelationID & "')"
                     End If
                 Else
                     ' json with current user chose unfollow action
-                    ' db value which is json user making to follow current user
+                    ' The other member still following is stored as that member's Following.
                     If GetUserRelation.FollowStatus = FollowStatusEnum.Follower Or GetUserRelation.FollowStatus = FollowStatusEnum.Connected Then
-                        Cmd.CommandText = "Update Table_userRelation set FollowStatus='" & FollowStatusEnum.Follower.ToString & "', Date_Follow='" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "' where (RelationID='" & GetUserRelation.RelationID & "')"
+                        Cmd.CommandText = "Update Table_userRelation set FollowStatus='" & FollowStatusEnum.Following.ToString & "', Date_Follow='" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "' where (RelationID='" & GetUserRelation.RelationID & "')"
                     Else
                         Cmd.CommandText = "Update Table_userRelation set FollowStatus='" & FollowStatusEnum.Unknown.ToString & "', Date_Follow='" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "' where (RelationID='" & GetUserRelation.RelationID & "')"
                     End If
