@@ -6,7 +6,7 @@ set -u
 cd "$(dirname "$0")/.."
 export STANDIN_PORT=${STANDIN_PORT:-14330}
 work=$(mktemp -d)
-export MAILDIR=$work/mail
+export MAILDIR=$work/mail TMPDIR=$work
 dotnet build stubs/SqlServerStandIn --nologo -v q || exit 1
 dotnet stubs/SqlServerStandIn/bin/Debug/net10.0/SqlServerStandIn.dll "$STANDIN_PORT" \
   001_ClassHasForum/sql/HasForum.sql 002_ClassBelveTec/sql/BelveTec.sql > "$work/standin.log" 2>&1 &

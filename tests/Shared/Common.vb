@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Web
+Imports System.Web.Hosting
 Imports System.Web.Routing
 
 ''' <summary>
@@ -78,6 +79,34 @@ Module Common
     Public Function PagePath(handler As IRouteHandler) As String
         Return handler.GetType().GetField("_virtualPath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(handler)
     End Function
+
+    ''' <summary>
+    ''' Lays out a site whose Global.asax and pages inherit the given compiled classes, with this
+    ''' test assembly and the libraries in its bin, and starts ASP.NET on it.
+    ''' </summary>
+    Public Function StartSite(application As String, page As String, ParamArray pages() As String) As SiteHost
+        Dim site = Path.Combine(Path.GetTempPath(), Unique("site"))
+        Directory.CreateDirectory(Path.Combine(site, "bin"))
+        For Each file In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
+            IO.File.Copy(file, Path.Combine(site, "bin", Path.GetFileName(file)))
+        Next
+        IO.File.WriteAllText(Path.Combine(site, "Global.asax"), "<%@ Application Inherits=""" & application & """ %>")
+        For Each pageFile In pages
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(site, pageFile)))
+            IO.File.WriteAllText(Path.Combine(site, pageFile), "<%@ Page Inherits=""" & page & """ %>")
+        Next
+        Return CType(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", site), SiteHost)
+    End Function
+
+    ''' <summary>Runs requests through ASP.NET in the site's own application domain.</summary>
+    Public Class SiteHost
+        Inherits MarshalByRefObject
+        Public Function Fetch(url As String) As String
+            Dim page As New StringWriter()
+            HttpRuntime.ProcessRequest(New SimpleWorkerRequest(url, "", page))
+            Return page.ToString()
+        End Function
+    End Class
 
     ''' <summary>A request whose route carries no values.</summary>
     Public Function EmptyRequest() As RequestContext
