@@ -5,6 +5,10 @@ Imports System.Web
 Imports System.Web.Hosting
 Imports System.Web.Routing
 
+' The libraries draw ids from a timer-seeded Rnd and check them before inserting: tests run one
+' at a time, as one site's requests would rarely race.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' What both test projects share: the stand-in's address (the test command sets STANDIN_PORT and
 ''' MAILDIR), SQL for the rows that only a site writes, the mail that arrived, and URL matching.
