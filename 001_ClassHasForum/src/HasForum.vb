@@ -48,7 +48,7 @@ Public Class HasForum
         Dim objMatch As System.Text.RegularExpressions.Match
         Dim pattern As String
 
-        pattern = "^[a-zA-Z][\w\.-]*[a-zA-Z0-9]@[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]\.[a-zA-Z][a-zA-Z\.]*[a-zA-Z]$"
+        pattern = "^[a-zA-Z0-9]([\w\.-]*[a-zA-Z0-9])?@[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]\.[a-zA-Z][a-zA-Z\.]*[a-zA-Z]$"
         objMatch = System.Text.RegularExpressions.Regex.Match(emailAddress, _
             pattern)
         If objMatch.Success Then
@@ -56,6 +56,51 @@ Public Class HasForum
         Else
             Return False
         End If
+    End Function
+
+    ''' <summary>
+    ''' The form a password is stored in: "PBKDF2$iterations$salt$hash", PBKDF2 with HMAC-SHA256
+    ''' over a random 16-byte salt, so the password itself is never kept.
+    ''' </summary>
+    Public Shared Function HashPassword(ByVal password As String) As String
+        Dim salt(15) As Byte
+        Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
+            rng.GetBytes(salt)
+        End Using
+        Using kdf As New Security.Cryptography.Rfc2898DeriveBytes(If(password, ""), salt, 10000, Security.Cryptography.HashAlgorithmName.SHA256)
+            Return "PBKDF2$10000$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(kdf.GetBytes(32))
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' True when the password gives the stored hash. A value stored before passwords were hashed
+    ''' is compared as it is; a missing one never matches.
+    ''' </summary>
+    Public Shared Function VerifyPassword(ByVal password As String, ByVal stored As String) As Boolean
+        If stored Is Nothing Then Return False
+        Dim parts() As String = stored.Split("$"c)
+        If parts.Length <> 4 OrElse parts(0) <> "PBKDF2" Then Return If(password, "") = stored
+        Dim expected() As Byte = Convert.FromBase64String(parts(3))
+        Dim actual() As Byte
+        Using kdf As New Security.Cryptography.Rfc2898DeriveBytes(If(password, ""), Convert.FromBase64String(parts(2)), CInt(parts(1)), Security.Cryptography.HashAlgorithmName.SHA256)
+            actual = kdf.GetBytes(expected.Length)
+        End Using
+        Dim difference As Integer = 0
+        For i = 0 To expected.Length - 1
+            difference = difference Or (expected(i) Xor actual(i))
+        Next
+        Return difference = 0
+    End Function
+
+    ''' <summary>
+    ''' A random 12-character password from the cryptographic generator, for account recovery.
+    ''' </summary>
+    Public Shared Function NewPassword() As String
+        Dim bytes(8) As Byte
+        Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
+            rng.GetBytes(bytes)
+        End Using
+        Return Convert.ToBase64String(bytes).Replace("+", "x").Replace("/", "y")
     End Function
 
     Public Structure StructureResult

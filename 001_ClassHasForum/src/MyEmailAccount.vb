@@ -30,24 +30,26 @@ Public Class MyEmailAccount
         lcConnection.Open()
         Dim lcSelectedRowCollection As SqlDataReader = lcCommand.ExecuteReader()
 
-        If lcSelectedRowCollection.HasRows Then
-            ' Only the first matching row is read.
-            lcSelectedRowCollection.Read()
-            onjStructureEmailAccount.Result = True
-            ' The name comes from the argument, not from the row.
-            onjStructureEmailAccount.EmailName = EmailName
-            ' A NULL column makes this implicit String conversion throw.
-            onjStructureEmailAccount.EmailAddress = lcSelectedRowCollection("EmailAddress")
-            onjStructureEmailAccount.Host = lcSelectedRowCollection("Host")
-            onjStructureEmailAccount.Port = lcSelectedRowCollection("Port")
-            onjStructureEmailAccount.User = lcSelectedRowCollection("User")
-            onjStructureEmailAccount.Password = lcSelectedRowCollection("Password")
-        Else
-            onjStructureEmailAccount.Result = False
-        End If
-
-        lcSelectedRowCollection.Close()
-        lcConnection.Close()
+        Try
+            If lcSelectedRowCollection.HasRows Then
+                ' Only the first matching row is read.
+                lcSelectedRowCollection.Read()
+                onjStructureEmailAccount.Result = True
+                ' The name comes from the argument, not from the row.
+                onjStructureEmailAccount.EmailName = EmailName
+                ' A NULL column makes this implicit String conversion throw.
+                onjStructureEmailAccount.EmailAddress = lcSelectedRowCollection("EmailAddress")
+                onjStructureEmailAccount.Host = lcSelectedRowCollection("Host")
+                onjStructureEmailAccount.Port = lcSelectedRowCollection("Port")
+                onjStructureEmailAccount.User = lcSelectedRowCollection("User")
+                onjStructureEmailAccount.Password = lcSelectedRowCollection("Password")
+            Else
+                onjStructureEmailAccount.Result = False
+            End If
+        Finally
+            lcSelectedRowCollection.Close()
+            lcConnection.Close()
+        End Try
 
         Return onjStructureEmailAccount
     End Function

@@ -73,10 +73,15 @@ Public Class MyForum
         Sqlstring.Parameters.AddWithValue("@VisibleTo", If(VisibleTo, ""))
         Sqlstring.Parameters.AddWithValue("@CreateDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
         Sqlstring.Parameters.AddWithValue("@UserName", UserName)
-        ' There is no Try here, so database errors reach the caller before any activity or wall
-        ' post is written.
+        ' Database errors reach the caller, after the connection is closed, before any activity or
+        ' wall post is written.
         sqlcon.Open()
-        MyReader = Sqlstring.ExecuteReader
+        Try
+            MyReader = Sqlstring.ExecuteReader
+        Catch
+            sqlcon.Close()
+            Throw
+        End Try
         MYReturn.Result = True
         MYReturn.ForumRoutHeading = ForumRoutHeading
         MyReader.Close()

@@ -76,7 +76,7 @@ Public Class MyPages
         Sqlstring.CommandText = "insert into table_CustomPage (RoutHeading, Heading, MetaTitle, MetaDrescption, Metakeyword, pageBody, Username, masterLayOut, PostDate) values(@RoutHeading, @Heading, @MetaTitle, @MetaDrescption, @Metakeyword, @PageBody, @UserName, @masterLayOut, @PostDate)"
         Sqlstring.Parameters.AddWithValue("@RoutHeading", PagNum)
         Sqlstring.Parameters.AddWithValue("@Heading", Heading.Trim)
-        Sqlstring.Parameters.AddWithValue("@MetaTitle", MetaTitle.Trim)
+        Sqlstring.Parameters.AddWithValue("@MetaTitle", Trim(MetaTitle))
         ' Optional fields that are Nothing are stored as empty strings.
         Sqlstring.Parameters.AddWithValue("@MetaDrescption", If(metaDrescption, ""))
         Sqlstring.Parameters.AddWithValue("@Metakeyword", If(Metakeyword, ""))
@@ -98,6 +98,7 @@ Public Class MyPages
         Catch ex
             MYReturn.Result = False
             MYReturn.My_Error_message = ex.Message
+            sqlcon.Close()
             Return MYReturn
         End Try
         Dim ActivityType As String = "CustomPage"
@@ -162,8 +163,8 @@ Public Class MyPages
         ' Every column is overwritten, so UserName and PostDate record the last editor and the
         ' time of the edit.
         Sqlstring.CommandText = "update table_CustomPage set Heading=@Heading, MetaTitle=@MetaTitle, MetaDrescption=@MetaDrescption, Metakeyword=@Metakeyword, pageBody=@PageBody, Username=@UserName, masterLayOut=@masterLayOut, PostDate=@PostDate where RoutHeading=@RoutHeading"
-        Sqlstring.Parameters.AddWithValue("@Heading", Heading.Trim)
-        Sqlstring.Parameters.AddWithValue("@MetaTitle", MetaTitle.Trim)
+        Sqlstring.Parameters.AddWithValue("@Heading", Trim(Heading))
+        Sqlstring.Parameters.AddWithValue("@MetaTitle", Trim(MetaTitle))
         Sqlstring.Parameters.AddWithValue("@MetaDrescption", If(metaDrescption, ""))
         Sqlstring.Parameters.AddWithValue("@Metakeyword", If(Metakeyword, ""))
         Sqlstring.Parameters.AddWithValue("@PageBody", If(PageBody, ""))

@@ -99,25 +99,28 @@ Public Class MyTopic
 
                 Dim AT As String = "Topic"
                 Dim AD As String = ex.Message
+                con.Close()
                 MyActivity.Create_Activity(username, AT, TopicRoutHeading, AD, DBCS, "Error")
                 Return ST
 
             End Try
 
             'writing tag
-            Dim s As String() = tag.Trim().Split(",")
-            For i = 0 To s.Length - 1
-                If Len(s(i)) > 0 Then
-                    cmd.Parameters.Clear()
-                    cmd.CommandText = "insert into table_topictag (tag, topicRoutHeading) values(@Tag, @TopicRoutHeading)"
-                    AddParameter(cmd, "@Tag", s(i))
-                    AddParameter(cmd, "@TopicRoutHeading", TopicRoutHeading)
-                    Dim dr As SqlDataReader = cmd.ExecuteReader()
-                    dr.Close()
-                End If
-            Next
-
-            con.Close()
+            Dim s As String() = Trim(tag).Split(",")
+            Try
+                For i = 0 To s.Length - 1
+                    If Len(s(i)) > 0 Then
+                        cmd.Parameters.Clear()
+                        cmd.CommandText = "insert into table_topictag (tag, topicRoutHeading) values(@Tag, @TopicRoutHeading)"
+                        AddParameter(cmd, "@Tag", s(i))
+                        AddParameter(cmd, "@TopicRoutHeading", TopicRoutHeading)
+                        Dim dr As SqlDataReader = cmd.ExecuteReader()
+                        dr.Close()
+                    End If
+                Next
+            Finally
+                con.Close()
+            End Try
 
             'doing activity
             Dim AT1 As String = "Topic"
@@ -159,8 +162,8 @@ Public Class MyTopic
             ST.Body = dr("Body")
             ST.UserName = dr("UserName")
 
-            ST.VisibleTo = System.Enum.Parse(GetType(TopicVisibleToEnum), dr("VisibleTo"), True)
-            ST.Status = System.Enum.Parse(GetType(TopicStatusEnum), dr("Status"), True)
+            ST.VisibleTo = System.Enum.Parse(GetType(TopicVisibleToEnum), dr("VisibleTo"), True).ToString
+            ST.Status = System.Enum.Parse(GetType(TopicStatusEnum), dr("Status"), True).ToString
         Else
             ST.Result = False
         End If
@@ -228,6 +231,7 @@ Public Class MyTopic
             Result.Result = True
         Catch ex As Exception
             Result.Result = False
+            con.Close()
         End Try
         Return Result
 
@@ -248,6 +252,7 @@ Public Class MyTopic
             Result.Result = True
         Catch ex As Exception
             Result.Result = False
+            con.Close()
         End Try
         Return Result
 

@@ -35,7 +35,7 @@ Public Class MyUser
 
         cmd.CommandText = "insert into table_user (UserName, Password, usertype, Email, EmailVcode ) values(@UserName, @Password, @UserType, @Email, @EmailVcode)"
         AddParameter(cmd, "@UserName", UserName)
-        AddParameter(cmd, "@Password", password)
+        AddParameter(cmd, "@Password", HasForum.HashPassword(password))
         AddParameter(cmd, "@UserType", usertype)
         AddParameter(cmd, "@Email", email)
         AddParameter(cmd, "@EmailVcode", CStr(HasForum.GetRandomNumber("10000000", "99999999")))
@@ -72,39 +72,40 @@ Public Class MyUser
 
         Dim con As New SqlConnection(dbcs)
         Dim cmd As SqlCommand = con.CreateCommand()
-        cmd.CommandText = "select * from table_user where UserName=@UserName and  Password=@Password"
+        cmd.CommandText = "select * from table_user where UserName=@UserName"
         AddParameter(cmd, "@UserName", UserName)
-        AddParameter(cmd, "@Password", password)
 
         con.Open()
 
         Dim dr As SqlDataReader = cmd.ExecuteReader()
 
+        Try
+            If dr.Read() AndAlso HasForum.VerifyPassword(password, TryCast(dr("Password"), String)) Then
 
-        If dr.HasRows Then
-            dr.Read()
+                SU.Result = True
+                SU.UserName = UserName
+                SU.Password = password
 
-            SU.Result = True
-            SU.UserName = UserName
-            SU.Password = password
-
-            SU.UserType = dr("UserType")
-            SU.Email = dr("Email")
-            SU.EmailVerified = dr("EmailVerified")
-            SU.AccountStatus = dr("AccountStatus")
+                SU.UserType = dr("UserType")
+                SU.Email = dr("Email")
+                SU.EmailVerified = dr("EmailVerified")
+                SU.AccountStatus = dr("AccountStatus")
 
 
-        Else
-            SU.Result = False
+            Else
+                SU.Result = False
+            End If
+        Finally
+            dr.Close()
+            con.Close()
+        End Try
+
+        If SU.Result Then
+            Dim AT As String = "User"
+            Dim AD As String = UserName & " Just Log into."
+
+            MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
         End If
-
-        dr.Close()
-        con.Close()
-
-        Dim AT As String = "User"
-        Dim AD As String = UserName & " Just Log into."
-
-        MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
 
         Return SU
 
@@ -140,13 +141,12 @@ Public Class MyUser
 
 
         con.Open()
-        cmd.CommandText = "select * from table_user where UserName=@UserName and  Password=@Password"
+        cmd.CommandText = "select * from table_user where UserName=@UserName"
         AddParameter(cmd, "@UserName", UserName)
-        AddParameter(cmd, "@Password", password)
 
         Dim dr As SqlDataReader = cmd.ExecuteReader()
 
-        If dr.HasRows Then
+        If dr.Read() AndAlso HasForum.VerifyPassword(password, TryCast(dr("Password"), String)) Then
             dr.Close()
             If Trim(NewPassword) = "" Then
                 NewPassword = password
@@ -154,7 +154,7 @@ Public Class MyUser
 
             cmd.Parameters.Clear()
             cmd.CommandText = "Update table_user set password=@NewPassword, email=@Email where UserName=@UserName"
-            AddParameter(cmd, "@NewPassword", NewPassword)
+            AddParameter(cmd, "@NewPassword", HasForum.HashPassword(NewPassword))
             AddParameter(cmd, "@Email", email)
             AddParameter(cmd, "@UserName", UserName)
             dr = cmd.ExecuteReader()
@@ -171,10 +171,12 @@ Public Class MyUser
         con.Close()
 
 
-        Dim AT As String = "User"
-        Dim AD As String = UserName & " Just edited profile."
+        If SU.Result Then
+            Dim AT As String = "User"
+            Dim AD As String = UserName & " Just edited profile."
 
-        MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
+            MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
+        End If
 
 
         Return SU
@@ -191,25 +193,27 @@ Public Class MyUser
 
         Dim dr As SqlDataReader = cmd.ExecuteReader()
 
-        If dr.HasRows Then
-            dr.Read()
+        Try
+            If dr.HasRows Then
+                dr.Read()
 
-            SU.Result = True
-            SU.UserName = UserName
-            SU.Password = ""
+                SU.Result = True
+                SU.UserName = UserName
+                SU.Password = ""
 
-            SU.UserType = dr("UserType")
-            SU.Email = dr("Email")
-            SU.EmailVerified = dr("EmailVerified")
-            SU.EmailVCode = dr("EmailVCode")
-            SU.AccountStatus = dr("AccountStatus")
+                SU.UserType = dr("UserType")
+                SU.Email = dr("Email")
+                SU.EmailVerified = dr("EmailVerified")
+                SU.EmailVCode = dr("EmailVCode")
+                SU.AccountStatus = dr("AccountStatus")
 
-        Else
-            SU.Result = False
-        End If
-
-        dr.Close()
-        con.Close()
+            Else
+                SU.Result = False
+            End If
+        Finally
+            dr.Close()
+            con.Close()
+        End Try
         Return SU
     End Function
 
@@ -223,11 +227,16 @@ Public Class MyUser
         Else
             Dim con As New SqlConnection(dbcs)
             Dim cmd As SqlCommand = con.CreateCommand()
-            cmd.CommandText = "update table_user set password=@NewPassword where (UserName=@UserName) and  (Password=@OldPassword)"
-            AddParameter(cmd, "@NewPassword", NewPassword)
-            AddParameter(cmd, "@UserName", UserName)
-            AddParameter(cmd, "@OldPassword", Oldpassword)
             con.Open()
+            cmd.CommandText = "select Password from table_user where UserName=@UserName"
+            AddParameter(cmd, "@UserName", UserName)
+            Dim stored As String = TryCast(cmd.ExecuteScalar(), String)
+            cmd.Parameters.Clear()
+            cmd.CommandText = "update table_user set password=@NewPassword where (UserName=@UserName) and  (Password=@OldPassword)"
+            AddParameter(cmd, "@NewPassword", HasForum.HashPassword(NewPassword))
+            AddParameter(cmd, "@UserName", UserName)
+            ' The stored hash is matched only when the old password gives it; NULL matches no row.
+            cmd.Parameters.AddWithValue("@OldPassword", If(HasForum.VerifyPassword(Oldpassword, stored), CObj(stored), DBNull.Value))
             Dim dr As SqlDataReader = cmd.ExecuteReader()
             If dr.RecordsAffected = 1 Then
                 SU.Result = True
@@ -365,7 +374,7 @@ Public Class MyUser
         If dr.HasRows Then
             dr.Read()
             UserName = dr("UserName").ToString
-            Password = dr("password").ToString
+            Password = HasForum.NewPassword()
             Email = dr("Email").ToString
 
         Else
@@ -394,7 +403,7 @@ Public Class MyUser
             mail.IsBodyHtml = True
 
             mail.Body = "Hi, <br><br> Your " & Domain & " User Details are as followed <br>"
-            mail.Body = mail.Body & "UserName -" & UserName & ",<br>Password -" & Password & ", <br><br>"
+            mail.Body = mail.Body & "UserName -" & UserName & ",<br>New Password -" & Password & ", <br><br>"
 
             mail.Body = mail.Body & "EMail -" & Email & ", <br><br><br>"
 
@@ -410,6 +419,15 @@ Public Class MyUser
                 Err.Clear()
                 Return SR
             End Try
+
+            ' The mailed password replaces the stored one only once the mail has gone.
+            cmd.Parameters.Clear()
+            cmd.CommandText = "update table_user set password=@Password where UserName=@UserName"
+            AddParameter(cmd, "@Password", HasForum.HashPassword(Password))
+            AddParameter(cmd, "@UserName", UserName)
+            con.Open()
+            cmd.ExecuteNonQuery()
+            con.Close()
 
             SR.Result = True
 

@@ -54,23 +54,26 @@ Public Class MyWebSettings
             Return result
         End Try
         Dim reader = cmd.ExecuteReader()
-        If reader.HasRows Then
-            'Read the row
-            reader.Read()
+        Try
+            If reader.HasRows Then
+                'Read the row
+                reader.Read()
 
-            result.Result = True
-            result.setting = setting
-            result.value = reader("value")
-            result.dvalue = reader("dvalue")
-            ' Convert.ToBoolean accepts either a bit or the "True"/"False" text that
-            ' Set_websetting_enabled writes.
-            result.Enabled = Convert.ToBoolean(reader("Enabled"))
-            result.Drescption = reader("Drescption")
-        Else
-            result.Result = False
-        End If
-        reader.Close()
-        cnn.Close()
+                result.Result = True
+                result.setting = setting
+                result.value = reader("value")
+                result.dvalue = reader("dvalue")
+                ' Convert.ToBoolean accepts either a bit or the "True"/"False" text that
+                ' Set_websetting_enabled writes.
+                result.Enabled = Convert.ToBoolean(reader("Enabled"))
+                result.Drescption = reader("Drescption")
+            Else
+                result.Result = False
+            End If
+        Finally
+            reader.Close()
+            cnn.Close()
+        End Try
         Return result
     End Function
     ''' <summary>
@@ -389,25 +392,28 @@ Public Class MyUserWall
         cmd.Parameters.AddWithValue("@id", If(id, ""))
         cnn.Open()
         Dim reader = cmd.ExecuteReader()
-        If reader.HasRows Then
-            'Read the row
-            reader.Read()
-            result.Id = reader("Id")
-            result.walltype = reader("walltype")
-            result.heading = reader("heading")
-            result.body = reader("body")
-            result.targetURL = reader("targetURL")
-            result.ImageID = reader("ImageID")
-            result.UserName = reader("UserName")
-            ' Enum.Parse ignores case and also accepts a number, so "followers" and "3" both
-            ' give Followers.
-            result.VisibleTo = [Enum].Parse(GetType(UserWallVisibleToEnum), reader("VisibleTo"), True)
-            result.Result = True
-        Else
-            result.Result = False
-        End If
-        reader.Close()
-        cnn.Close()
+        Try
+            If reader.HasRows Then
+                'Read the row
+                reader.Read()
+                result.Id = reader("Id")
+                result.walltype = reader("walltype")
+                result.heading = reader("heading")
+                result.body = reader("body")
+                result.targetURL = reader("targetURL")
+                result.ImageID = reader("ImageID")
+                result.UserName = reader("UserName")
+                ' The parse ignores case and also accepts a number, so "followers" and "3" both
+                ' give Followers; an empty or unknown value reads as EveryOne.
+                [Enum].TryParse(reader("VisibleTo"), True, result.VisibleTo)
+                result.Result = True
+            Else
+                result.Result = False
+            End If
+        Finally
+            reader.Close()
+            cnn.Close()
+        End Try
         Return result
     End Function
     ''' <summary>

@@ -59,9 +59,12 @@ Public Class Activity
         dbc1.Open()
         cmd1.CommandText = "insert into Table_Activity (ActivityId, Activity, Activitydate, userid, ActivityPoint, ActivityImportance, Activity_UserID, Activity_WorkGroupID, Activity_BlogboardId, Activity_blogId, Activity_ForumBoardId, Activity_ForumId, Activity_ErrorNum, Activity_ErrorMessage) values('" & newid & "', N'" & Activity & "', N'" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Replace(userid, "'", "''") & "', '" & ActivityPoint & "', '" & ActivityImportance & "', '" & Activity_UserID & "', '" & Activity_WorkGroupID & "', '" & Activity_BlogboardId & "', '" & Activity_blogId & "', '" & Activity_ForumBoardId & "', '" & Activity_ForumId & "', '" & Activity_ErrorNum & "', '" & Replace(Activity_ErrorMessage, "'", "''") & "')"
         Dim datalisttoshow1 As SqlDataReader
-        datalisttoshow1 = cmd1.ExecuteReader
-        datalisttoshow1.Close()
-        dbc1.Close()
+        Try
+            datalisttoshow1 = cmd1.ExecuteReader
+            datalisttoshow1.Close()
+        Finally
+            dbc1.Close()
+        End Try
         output.Result = True
         output.My_Error_message = "Successfully new poet added."
         Return output

@@ -62,14 +62,15 @@ Public Class Blog
             dbc1.Close()
             output.Result = True
             output.BlogId = newid
-            output.Heading = Heading
-            output.Highlight = Highlight
+            output.Heading = Heading.Replace("''", "'")
+            output.Highlight = Highlight.Replace("''", "'")
             output.Imageid = Imageid
             output.My_Error_message = "Successfully new Blog added."
         Catch ex As Exception
             output.Result = False
             output.My_Error_message = "Failed to add new Blog."
             output.Sys_Error_message = ex.Message
+            dbc1.Close()
         End Try
         Return output
     End Function
@@ -82,24 +83,27 @@ Public Class Blog
         cmd.CommandText = "select Table_Blog.BlogId, Table_Blog.Heading, Table_Blog.BlogBoard_ID, Table_Blog.Highlight, Table_Blog.Containt, CONVERT(VARCHAR(19), Table_Blog.postdate, 120) AS postdate, Table_Blog.Imageid, table_image.ImageFileName, Table_Blog.userid from Table_Blog left JOIN table_image ON Table_Blog.ImageID=table_image.ImageID where blogId='" & Replace(BlogId, "'", "''") & "'"
         Dim datalisttoshow As SqlDataReader
         datalisttoshow = cmd.ExecuteReader
-        If datalisttoshow.HasRows = True Then
-            datalisttoshow.Read()
-            output.BlogId = (datalisttoshow("BlogId"))
-            output.Heading = datalisttoshow("Heading")
-            output.Highlight = (datalisttoshow("Highlight"))
-            output.Containt = (datalisttoshow("Containt"))
-            output.BlogBoard_ID = (datalisttoshow("BlogBoard_ID"))
-            output.PostDate = Date.ParseExact(datalisttoshow("PostDate").ToString, "yyyy-MM-dd HH:mm:ss", Nothing)
-            output.Imageid = (datalisttoshow("Imageid"))
-            output.blogImage.ImageId = datalisttoshow("ImageID").ToString
-            output.blogImage.ImageFileName = datalisttoshow("ImageFileName").ToString
-            output.userid = (datalisttoshow("userid"))
-            output.Result = True
-        Else
-            output.Result = False
-        End If
-        datalisttoshow.Close()
-        dbc.Close()
+        Try
+            If datalisttoshow.HasRows = True Then
+                datalisttoshow.Read()
+                output.BlogId = (datalisttoshow("BlogId"))
+                output.Heading = datalisttoshow("Heading")
+                output.Highlight = (datalisttoshow("Highlight"))
+                output.Containt = (datalisttoshow("Containt"))
+                output.BlogBoard_ID = (datalisttoshow("BlogBoard_ID"))
+                output.PostDate = Date.ParseExact(datalisttoshow("PostDate").ToString, "yyyy-MM-dd HH:mm:ss", Nothing)
+                output.Imageid = (datalisttoshow("Imageid"))
+                output.blogImage.ImageId = datalisttoshow("ImageID").ToString
+                output.blogImage.ImageFileName = datalisttoshow("ImageFileName").ToString
+                output.userid = (datalisttoshow("userid"))
+                output.Result = True
+            Else
+                output.Result = False
+            End If
+        Finally
+            datalisttoshow.Close()
+            dbc.Close()
+        End Try
         Return output
     End Function
 
@@ -123,6 +127,7 @@ Public Class Blog
             output.Result = False
             output.My_Error_message = "Failed to Edit Blog."
             output.Sys_Error_message = ex.Message
+            dbc1.Close()
         End Try
         Return output
     End Function

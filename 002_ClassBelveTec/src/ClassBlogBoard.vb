@@ -97,6 +97,7 @@ Public Class BlogBoard
         Catch ex As Exception
             Result.Result = False
             Result.My_Error_message = "Failed to Create Board.. " & vbNewLine & ex.Message
+            MyConnection.Close()
         End Try
         Return Result
     End Function
@@ -241,10 +242,10 @@ Public Class BlogBoard
                 Item.UserID = MyReader("UserID")
                 Item.Status = [Enum].Parse(GetType(BlogBoardUserStatusEnum), MyReader("Status"), True)
                 ' Because of the left join, a board user with no matching table_user row has null
-                ' user columns, which these assignments cannot take.
-                Item.UserDetails.UserName = MyReader("UserName")
+                ' user columns, which are read as empty names.
+                Item.UserDetails.UserName = MyReader("UserName").ToString
                 Item.UserDetails.UserID = MyReader("UserID")
-                Item.UserDetails.RoutUserName = MyReader("RoutUserName")
+                Item.UserDetails.RoutUserName = MyReader("RoutUserName").ToString
                 Result.Add(Item)
             End While
         End If
@@ -278,7 +279,7 @@ Public Class BlogBoard
         ' Result False.
         If MyReader.RecordsAffected > 0 Then
             Result.Result = True
-            Result.ID = newid
+            Result.ID = If(CurrentDBCSQuestion.Result, CurrentDBCSQuestion.ID, CStr(newid))
             Result.Board_Id = Board_id
             Result.UserID = userId
             Result.Status = status

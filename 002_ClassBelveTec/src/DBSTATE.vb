@@ -151,6 +151,7 @@ Public Class Tag
         Catch ex As Exception
             Result.Result = False
             Result.My_Error_message = "Failed to add new tag, tag may allready exist."
+            cn.Close()
             Return Result
         End Try
         If reader.RecordsAffected = 1 Then
@@ -554,6 +555,7 @@ Public Class Forum
         Catch ex As Exception
             Result.Result = False
             Result.My_Error_message = "Failed to submit forum.. " & vbCrLf & ex.Message
+            cn.Close()
         End Try
 
         Return Result
@@ -611,6 +613,7 @@ Public Class Forum
 
         Catch ex As Exception
             Result.Result = False
+            cn.Close()
         End Try
 
         Return Result
@@ -633,6 +636,7 @@ Public Class Forum
 
         Catch ex As Exception
             Result.Result = False
+            cn.Close()
         End Try
 
         Return Result
@@ -690,6 +694,7 @@ Public Class Forum
         Catch ex As Exception
             Result.Result = False
             Result.My_Error_message = "Failed to Update forum.. " & vbCrLf & ex.Message
+            cn.Close()
         End Try
         Return Result
     End Function

@@ -135,6 +135,7 @@ Public Class ForumBoard
         Catch ex As Exception
             My_Structure.Result = False
             My_Structure.My_Error_message = "Failed to Create Board.. " & vbNewLine & ex.Message
+            MyConnectionW.Close()
         End Try
 
         Return My_Structure
@@ -228,6 +229,7 @@ Public Class ForumBoard
             My_Structure.Result = False
             My_Structure.My_Error_message = "Failed to Updated."
             My_Structure.Sys_Error_message = ex.Message
+            MyConnectionW.Close()
             Return My_Structure
         End Try
         Return My_Structure
@@ -343,7 +345,7 @@ Public Class ForumBoard
         Myreader = MyCommand.ExecuteReader()
         If Myreader.RecordsAffected > 0 Then
             My_Structure.Result = True
-            My_Structure.ID = MyNewValue
+            My_Structure.ID = If(My_Structure_Temp.Result, My_Structure_Temp.ID, CStr(MyNewValue))
             My_Structure.Board_Id = Board_id
             My_Structure.UserID = userId
             My_Structure.Status = status
@@ -422,6 +424,7 @@ Public Class ForumBoard
         MyCommand.CommandText = "delete FROM table_ForumBoard where (Board_Id=@Board_Id)"
         Myreader = MyCommand.ExecuteReader()
         Myreader.Close()
+        My_Structure.Result = Myreader.RecordsAffected = 1
 
         MyCommand.CommandText = "update Table_Forum set ForumBoard_ID='0' where (ForumBoard_ID=@Board_Id)"
         Myreader = MyCommand.ExecuteReader()

@@ -105,6 +105,7 @@ Public Class ForumTopic
             My_Structure.Result = False
             My_Structure.My_Error_message = "Failed to submit topic."
             My_Structure.Sys_Error_message = ex.Message
+            MyConnectionW.Close()
         End Try
 
         Return My_Structure
@@ -121,23 +122,26 @@ Public Class ForumTopic
         MyCommandA.Parameters.AddWithValue("@Topic_ID", If(Topic_ID, ""))
         MyConnectionA.Open()
         Myreader = MyCommandA.ExecuteReader()
-        If Myreader.HasRows Then
-            Myreader.Read()
-            My_Structure.Result = True
-            My_Structure.Topic_ID = Myreader("Topic_ID")
-            My_Structure.Forum_ID = Myreader("Forum_ID")
-            My_Structure.Heading = Myreader("Heading")
-            My_Structure.Body = Myreader("Body")
-            My_Structure.UserID = Myreader("UserID")
-            My_Structure.VisibleTo = [Enum].Parse(GetType(TopicVisibleToEnum), Myreader("VisibleTo"), True)
-            My_Structure.Status = [Enum].Parse(GetType(TopicStatusEnum), Myreader("Status"), True)
+        Try
+            If Myreader.HasRows Then
+                Myreader.Read()
+                My_Structure.Result = True
+                My_Structure.Topic_ID = Myreader("Topic_ID")
+                My_Structure.Forum_ID = Myreader("Forum_ID")
+                My_Structure.Heading = Myreader("Heading")
+                My_Structure.Body = Myreader("Body")
+                My_Structure.UserID = Myreader("UserID")
+                My_Structure.VisibleTo = [Enum].Parse(GetType(TopicVisibleToEnum), Myreader("VisibleTo"), True)
+                My_Structure.Status = [Enum].Parse(GetType(TopicStatusEnum), Myreader("Status"), True)
 
-            My_Structure.PostDate = DateTime.ParseExact(Myreader("PostDateF").ToString(), "yyyy-MM-dd HH:mm:ss", Nothing)
-        Else
-            My_Structure.Result = False
-        End If
-        Myreader.Close()
-        MyConnectionA.Close()
+                My_Structure.PostDate = DateTime.ParseExact(Myreader("PostDateF").ToString(), "yyyy-MM-dd HH:mm:ss", Nothing)
+            Else
+                My_Structure.Result = False
+            End If
+        Finally
+            Myreader.Close()
+            MyConnectionA.Close()
+        End Try
 
         Return My_Structure
     End Function

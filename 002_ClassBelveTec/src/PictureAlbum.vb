@@ -60,23 +60,23 @@ Public Class PictureAlbum
             output.My_Error_message = " AlbumName Cannot be blank. "
             Return output
         End If
-        AlbumName = AlbumName.Replace("'", "''")
         If Len(AlbumName) > 100 Then
             output.Result = False
             output.My_Error_message = " AlbumName lenth must not be more then 100 character. "
             Return output
         End If
+        AlbumName = AlbumName.Replace("'", "''")
         If Trim(Description) = "" Then
             output.Result = False
             output.My_Error_message = " Drescption Cannot be blank. "
             Return output
         End If
-        Description = Description.Replace("'", "''")
         If Len(Description) > 500 Then
             output.Result = False
             output.My_Error_message = " Drescption lenth must not be more then 500 character. "
             Return output
         End If
+        Description = Description.Replace("'", "''")
         Dim newid As String = NEWAlbumId(DBCS)
         Dim dbc1 As SqlConnection = New SqlConnection(DBCS)
         Dim cmd1 As SqlCommand = dbc1.CreateCommand
@@ -87,12 +87,13 @@ Public Class PictureAlbum
             datalisttoshow1 = cmd1.ExecuteReader
             output.Result = True
             output.Album_Id = newid
-            output.AlbumName = AlbumName
+            output.AlbumName = AlbumName.Replace("''", "'")
             datalisttoshow1.Close()
             dbc1.Close()
         Catch ex As Exception
             output.Result = False
             output.My_Error_message = "Failed to create album.. " & vbCrLf & ex.Message
+            dbc1.Close()
         End Try
         Return output
     End Function

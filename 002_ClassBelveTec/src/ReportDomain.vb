@@ -20,6 +20,7 @@ Public Class ReportDomain
             Dim response_Upcoming As HttpWebResponse = request_Upcoming.GetResponse
             Dim sr_Upcoming As New StreamReader(response_Upcoming.GetResponseStream)
             content_Upcoming = sr_Upcoming.ReadToEnd
+            sr_Upcoming.Close()
         Catch ex As Exception
             content_Upcoming = ""
         End Try

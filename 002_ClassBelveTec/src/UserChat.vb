@@ -105,23 +105,26 @@ Public Class UserChat
         Dim Rs As SqlClient.SqlDataReader = Cmd.ExecuteReader
 
         Dim strDetails As StructureUserChat
-        If Rs.HasRows = True Then
-            strDetails.Result = True
-            Rs.Read()
-            ' Only the first matching row is read.
-            strDetails.ChatId = Rs("ChatId")
-            strDetails.First_UserID = First_userId
-            strDetails.Second_UserID = second_Userid
+        Try
+            If Rs.HasRows = True Then
+                strDetails.Result = True
+                Rs.Read()
+                ' Only the first matching row is read.
+                strDetails.ChatId = Rs("ChatId")
+                strDetails.First_UserID = First_userId
+                strDetails.Second_UserID = second_Userid
 
-            ' If Status does not parse, TryParse leaves the default value, Active.
-            [Enum].TryParse(Rs("Status"), strDetails.Status)
+                ' If Status does not parse, TryParse leaves the default value, Active.
+                [Enum].TryParse(Rs("Status"), strDetails.Status)
 
-        Else
-            ' Runs while this reader is still open, using a connection of its own.
-            strDetails = UserChat_Create(First_userId, second_Userid, dbcs)
-        End If
-        Rs.Close()
-        Sqlca.Close()
+            Else
+                ' Runs while this reader is still open, using a connection of its own.
+                strDetails = UserChat_Create(First_userId, second_Userid, dbcs)
+            End If
+        Finally
+            Rs.Close()
+            Sqlca.Close()
+        End Try
 
         Return strDetails
     End Function
@@ -158,6 +161,7 @@ Public Class UserChat
             strDetails.Result = False
             strDetails.First_UserID = First_userId
             strDetails.Second_UserID = second_Userid
+            Sqlca.Close()
         End Try
 
         Return strDetails
@@ -195,6 +199,7 @@ Public Class UserChat
             strReturn.Result = False
             strReturn.My_Error_message = "Failed to add new poet."
             strReturn.Sys_Error_message = ex.Message
+            Sqlca.Close()
         End Try
         Return strReturn
     End Function

@@ -88,6 +88,7 @@ Public Class UserLike
             strReturn.Result = False
             strReturn.My_Error_message = "Failed to like."
             strReturn.Sys_Error_message = ex.Message
+            Sqlca.Close()
         End Try
         Return strReturn
     End Function

@@ -36,13 +36,16 @@ Public Class UserNotification
         cmNewId.Parameters.AddWithValue("@NotificationID", Trim(NewId))
         cnNewId.Open()
         Dim drNewId As SqlClient.SqlDataReader = cmNewId.ExecuteReader
-        If drNewId.HasRows Then
-            ' An ID already in the table is discarded and a new one drawn, repeating until an
-            ' unused ID comes back.
-            NewId = UserNotification.NewNotificationId(dbcs)
-        End If
-        drNewId.Close()
-        cnNewId.Close()
+        Try
+            If drNewId.HasRows Then
+                ' An ID already in the table is discarded and a new one drawn, repeating until an
+                ' unused ID comes back.
+                NewId = UserNotification.NewNotificationId(dbcs)
+            End If
+        Finally
+            drNewId.Close()
+            cnNewId.Close()
+        End Try
         Return NewId
     End Function
 
@@ -78,6 +81,7 @@ Public Class UserNotification
             S.Result = False
             S.My_Error_message = "Failed to Post."
             S.Sys_Error_message = ex.Message
+            cnInsert.Close()
         End Try
         Return S
     End Function
@@ -95,9 +99,12 @@ Public Class UserNotification
         cmClear.CommandText = "delete FROM Table_UserNotification where Notify2UserID=@Notify2UserID"
         cmClear.Parameters.AddWithValue("@Notify2UserID", CStr(Notify2UserID))
         cnClear.Open()
-        Dim drClear As SqlClient.SqlDataReader = cmClear.ExecuteReader
-        drClear.Close()
-        cnClear.Close()
+        Try
+            Dim drClear As SqlClient.SqlDataReader = cmClear.ExecuteReader
+            drClear.Close()
+        Finally
+            cnClear.Close()
+        End Try
 
         Return Status
     End Function

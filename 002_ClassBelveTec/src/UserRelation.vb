@@ -197,6 +197,7 @@ Public Class UserRelation
 
             If FollowAction = FollowerActionEnum.Unfollow Then ' at first time creation , dot give friend request
                 strDetails.Result = False
+                Sqlca.Close()
                 Return strDetails
             End If
             ' The caller's id goes into First_UserId, so later reads by the caller need no

@@ -16,13 +16,16 @@ Public Class UserWall
         DBCommand.Parameters.AddWithValue("@wallId", Trim(value))
         DBConnection.Open()
         Dim DBReader As SqlDataReader = DBCommand.ExecuteReader
-        If DBReader.HasRows = True Then
-            ' Each retry opens its own connection while this one is still open, so a run of
-            ' collisions holds one connection per level of recursion.
-            value = NewUserWallId(dbcs)
-        End If
-        DBReader.Close()
-        DBConnection.Close()
+        Try
+            If DBReader.HasRows = True Then
+                ' Each retry opens its own connection while this one is still open, so a run of
+                ' collisions holds one connection per level of recursion.
+                value = NewUserWallId(dbcs)
+            End If
+        Finally
+            DBReader.Close()
+            DBConnection.Close()
+        End Try
         Return (value)
     End Function
 
@@ -117,6 +120,7 @@ Public Class UserWall
             TempReturn.Result = False
             TempReturn.My_Error_message = "Failed to Post."
             TempReturn.Sys_Error_message = ex.Message
+            DBConnection.Close()
             Return TempReturn
 
         End Try
@@ -124,7 +128,7 @@ Public Class UserWall
     End Function
 
     ''' <summary>
-    ''' There is no Try block, so connection and SQL errors reach the caller. The returned structure
+    ''' Nothing is caught, so connection and SQL errors reach the caller. The returned structure
     ''' is always the default one, with Result False. Featured is stored as the text "True" or
     ''' "False".
     ''' </summary>
@@ -137,9 +141,12 @@ Public Class UserWall
         DBCommand.CommandText = "update table_UserWall set Featured=@Featured where (WallID=@WallID)"
         DBCommand.Parameters.AddWithValue("@Featured", featured.ToString)
         DBCommand.Parameters.AddWithValue("@WallID", Trim(WallID))
-        Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
-        DBReader.Close()
-        DBConnection.Close()
+        Try
+            Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
+            DBReader.Close()
+        Finally
+            DBConnection.Close()
+        End Try
         Return (msvalue)
 
     End Function
@@ -176,6 +183,7 @@ Public Class UserWall
             TempReturn.Result = False
             TempReturn.My_Error_message = "Failed to delete."
             TempReturn.Sys_Error_message = ex.Message
+            DBConnection.Close()
             Return TempReturn
 
         End Try
@@ -183,7 +191,7 @@ Public Class UserWall
     End Function
 
     ''' <summary>
-    ''' There is no Try block, so errors reach the caller. Deleting an id that does not exist is not
+    ''' Nothing is caught, so errors reach the caller. Deleting an id that does not exist is not
     ''' an error. The default structure is returned either way.
     ''' </summary>
     Public Shared Function UserWall_Delete(ByVal WallID As Long, ByVal DBCS As String) As StructureUserWall
@@ -194,9 +202,12 @@ Public Class UserWall
         DBConnection.Open()
         DBCommand.CommandText = "delete FROM table_UserWall where (WallID=@WallID)"
         DBCommand.Parameters.AddWithValue("@WallID", Trim(WallID))
-        Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
-        DBReader.Close()
-        DBConnection.Close()
+        Try
+            Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
+            DBReader.Close()
+        Finally
+            DBConnection.Close()
+        End Try
         Return (msvalue)
     End Function
 

@@ -74,6 +74,7 @@ Public Class UserWallComment
             MyReturnValue.Result = False
             MyReturnValue.My_Error_message = "Failed to add comment."
             MyReturnValue.Sys_Error_message = ex.Message
+            DBConnection.Close()
 
             Return MyReturnValue
 

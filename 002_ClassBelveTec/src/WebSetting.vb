@@ -59,6 +59,7 @@ Public Class WebSetting
             TempReturn.Result = False
             TempReturn.My_Error_message = "Failed to Update settings."
             TempReturn.Sys_Error_message = ex.Message
+            DBConnection.Close()
             Return TempReturn
 
         End Try
@@ -66,7 +67,7 @@ Public Class WebSetting
     End Function
 
     ''' <summary>
-    ''' Result is True only when a row with this name exists. There is no Try block, so connection
+    ''' Result is True only when a row with this name exists. Nothing is caught, so connection
     ''' errors reach the caller.
     ''' </summary>
     Public Shared Function WebSetting_Get(ByVal SettingName As String, ByVal DBCS As String) As StructureWebSetting
@@ -79,16 +80,19 @@ Public Class WebSetting
         DBCommand.Parameters.AddWithValue("@SettingName", If(SettingName, ""))
         Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
 
-        If DBReader.HasRows = True Then
-            DBReader.Read()
-            TempReturn.SettingName = SettingName
-            ' A NULL SettingValue cannot be assigned to a String and raises an
-            ' InvalidCastException.
-            TempReturn.SettingValue = DBReader.Item("SettingValue")
-            TempReturn.Result = True
-        End If
-        DBReader.Close()
-        DBConnection.Close()
+        Try
+            If DBReader.HasRows = True Then
+                DBReader.Read()
+                TempReturn.SettingName = SettingName
+                ' A NULL SettingValue cannot be assigned to a String and raises an
+                ' InvalidCastException.
+                TempReturn.SettingValue = DBReader.Item("SettingValue")
+                TempReturn.Result = True
+            End If
+        Finally
+            DBReader.Close()
+            DBConnection.Close()
+        End Try
 
         Return TempReturn
     End Function
@@ -105,46 +109,49 @@ Public Class WebSetting
         DBConnection.Open()
 
 
-        DBCommand.CommandText = "select * from Table_Websetting where SettingName='WebSiteName'"
-        Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
+        Try
+            DBCommand.CommandText = "select * from Table_Websetting where SettingName='WebSiteName'"
+            Dim DBReader As Data.SqlClient.SqlDataReader = DBCommand.ExecuteReader
 
-        If DBReader.HasRows = True Then
-            DBReader.Read()
-            TempReturn.WebSiteName = DBReader.Item("SettingValue")
-        End If
-        DBReader.Close()
+            If DBReader.HasRows = True Then
+                DBReader.Read()
+                TempReturn.WebSiteName = DBReader.Item("SettingValue")
+            End If
+            DBReader.Close()
 
-        DBCommand.CommandText = "select * from Table_Websetting where SettingName='CopyRight'"
-        DBReader = DBCommand.ExecuteReader
+            DBCommand.CommandText = "select * from Table_Websetting where SettingName='CopyRight'"
+            DBReader = DBCommand.ExecuteReader
 
-        If DBReader.HasRows = True Then
-            DBReader.Read()
+            If DBReader.HasRows = True Then
+                DBReader.Read()
 
-            TempReturn.CopyRight = DBReader.Item("SettingValue")
-        End If
-        DBReader.Close()
+                TempReturn.CopyRight = DBReader.Item("SettingValue")
+            End If
+            DBReader.Close()
 
-        DBCommand.CommandText = "select * from Table_Websetting where SettingName='DatabaseVersion'"
-        DBReader = DBCommand.ExecuteReader
+            DBCommand.CommandText = "select * from Table_Websetting where SettingName='DatabaseVersion'"
+            DBReader = DBCommand.ExecuteReader
 
-        If DBReader.HasRows = True Then
-            DBReader.Read()
+            If DBReader.HasRows = True Then
+                DBReader.Read()
 
-            TempReturn.DatabaseVersion = DBReader.Item("SettingValue")
-        End If
-        DBReader.Close()
+                TempReturn.DatabaseVersion = DBReader.Item("SettingValue")
+            End If
+            DBReader.Close()
 
-        DBCommand.CommandText = "select * from Table_Websetting where SettingName='CurrentTheme'"
-        DBReader = DBCommand.ExecuteReader
+            DBCommand.CommandText = "select * from Table_Websetting where SettingName='CurrentTheme'"
+            DBReader = DBCommand.ExecuteReader
 
-        If DBReader.HasRows = True Then
-            DBReader.Read()
+            If DBReader.HasRows = True Then
+                DBReader.Read()
 
-            TempReturn.CurrentTheme = DBReader.Item("SettingValue")
-        End If
-        DBReader.Close()
+                TempReturn.CurrentTheme = DBReader.Item("SettingValue")
+            End If
+            DBReader.Close()
 
-        DBConnection.Close()
+        Finally
+            DBConnection.Close()
+        End Try
         Return TempReturn
     End Function
 End Class

@@ -161,7 +161,7 @@ Public Class User
                     cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVcode, JoinDate, LastLogInDate) values('" & NewId & "', @UserName, @RoutUserName, @Password,'" & UserType.ToString & "', @Email, '" & BelveTec.GetRandomNumber("10000000", "99999999") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "')"
                     cmd.Parameters.AddWithValue("@UserName", UserName)
                     cmd.Parameters.AddWithValue("@RoutUserName", RoutUserName)
-                    cmd.Parameters.AddWithValue("@Password", If(Password, ""))
+                    cmd.Parameters.AddWithValue("@Password", BelveTec.HashPassword(If(Password, "")))
                     cmd.Parameters.AddWithValue("@Email", Email)
                     Dim dr As SqlClient.SqlDataReader
                     Try
@@ -242,9 +242,10 @@ Public Class User
             Dim cn As New SqlClient.SqlConnection(dbcs)
             Dim cmd As SqlClient.SqlCommand
             cmd = cn.CreateCommand
-            cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVerified, EmailVcode, JoinDate, LastLogInDate, Facebook_ID, Twitter_ID) values('" & NewId & "', @UserName, @RoutUserName, '" & BelveTec.GetRandomNumber("100000", "999999") & "','" & UserType.Member.ToString & "', @Email, 'Yes', '" & BelveTec.GetRandomNumber("10000000", "99999999") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', @Facebook_ID, @Twitter_ID)"
+            cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVerified, EmailVcode, JoinDate, LastLogInDate, Facebook_ID, Twitter_ID) values('" & NewId & "', @UserName, @RoutUserName, @Password,'" & UserType.Member.ToString & "', @Email, 'Yes', '" & BelveTec.GetRandomNumber("10000000", "99999999") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', @Facebook_ID, @Twitter_ID)"
             cmd.Parameters.AddWithValue("@UserName", UserName)
             cmd.Parameters.AddWithValue("@RoutUserName", RoutUserName)
+            cmd.Parameters.AddWithValue("@Password", BelveTec.HashPassword(BelveTec.NewPassword()))
             cmd.Parameters.AddWithValue("@Email", If(Email, ""))
             cmd.Parameters.AddWithValue("@Facebook_ID", If(Facebook_ID, ""))
             cmd.Parameters.AddWithValue("@Twitter_ID", If(Twitter_ID, ""))
@@ -277,32 +278,33 @@ Public Class User
         Dim cn As New SqlClient.SqlConnection(dbcs)
         Dim cmd As SqlClient.SqlCommand
         cmd = cn.CreateCommand
-        cmd.CommandText = "select * from table_user where email=@Email and  Password=@Password"
+        cmd.CommandText = "select * from table_user where email=@Email"
         cmd.Parameters.AddWithValue("@Email", If(Email, ""))
-        cmd.Parameters.AddWithValue("@Password", If(password, ""))
         Dim dr As SqlClient.SqlDataReader
         cn.Open()
         dr = cmd.ExecuteReader
-        If dr.HasRows Then
-            dr.Read()
-            u.Result = True
-            u.UserID = dr("UserID")
-            u.UserName = dr("UserName")
-            u.RoutUserName = dr("RoutUserName")
+        Try
+            If dr.Read() AndAlso BelveTec.VerifyPassword(password, TryCast(dr("Password"), String)) Then
+                u.Result = True
+                u.UserID = dr("UserID")
+                u.UserName = dr("UserName")
+                u.RoutUserName = dr("RoutUserName")
 
-            u.Password = password
-            u.UserType = [Enum].Parse(GetType(UserType), dr("UserType"), True)
-            u.Email = dr("Email")
-            u.EmailVerified = dr("EmailVerified")
-            u.AccountStatus = [Enum].Parse(GetType(AccountStatus), dr("AccountStatus"), True)
+                u.Password = password
+                u.UserType = [Enum].Parse(GetType(UserType), dr("UserType"), True)
+                u.Email = dr("Email")
+                u.EmailVerified = dr("EmailVerified")
+                u.AccountStatus = [Enum].Parse(GetType(AccountStatus), dr("AccountStatus"), True)
 
-        Else
-            u.Result = False
-            u.My_Error_message = "Failed to login, Given email and password not matched."
+            Else
+                u.Result = False
+                u.My_Error_message = "Failed to login, Given email and password not matched."
 
-        End If
-        dr.Close()
-        cn.Close()
+            End If
+        Finally
+            dr.Close()
+            cn.Close()
+        End Try
         Return u
     End Function
 
@@ -341,8 +343,8 @@ Public Class User
             u.AccountStatus = [Enum].Parse(GetType(AccountStatus), dr("AccountStatus"), True)
             u.Imageid = dr("Imageid")
             u.UserImage.ImageId = dr("Imageid")
-            u.UserImage.ImageFileName = dr("UserProfilepicFileName")
-            u.BannerImage.ImageFileName = dr("userBannerPicFileName")
+            u.UserImage.ImageFileName = dr("UserProfilepicFileName").ToString
+            u.BannerImage.ImageFileName = dr("userBannerPicFileName").ToString
         Else
             u.Result = False
         End If
@@ -387,8 +389,8 @@ Public Class User
             u.AccountStatus = [Enum].Parse(GetType(AccountStatus), dr("AccountStatus"), True)
             u.Imageid = dr("Imageid")
             u.UserImage.ImageId = dr("Imageid")
-            u.UserImage.ImageFileName = dr("UserProfilepicFileName")
-            u.BannerImage.ImageFileName = dr("userBannerPicFileName")
+            u.UserImage.ImageFileName = dr("UserProfilepicFileName").ToString
+            u.BannerImage.ImageFileName = dr("userBannerPicFileName").ToString
         Else
             u.Result = False
 
@@ -457,12 +459,17 @@ Public Class User
             Dim cn As New SqlClient.SqlConnection(dbcs)
             Dim cmd As SqlClient.SqlCommand
             cmd = cn.CreateCommand
-            cmd.CommandText = "update table_user set password=@NewPassword where (UserID=@UserID) and  (Password=@OldPassword)"
-            cmd.Parameters.AddWithValue("@NewPassword", NewPassword)
-            cmd.Parameters.AddWithValue("@UserID", UserID)
-            cmd.Parameters.AddWithValue("@OldPassword", Oldpassword)
-            Dim dr As SqlClient.SqlDataReader
             cn.Open()
+            cmd.CommandText = "select Password from table_user where UserID=@UserID"
+            cmd.Parameters.AddWithValue("@UserID", UserID)
+            Dim stored As String = TryCast(cmd.ExecuteScalar(), String)
+            cmd.Parameters.Clear()
+            cmd.CommandText = "update table_user set password=@NewPassword where (UserID=@UserID) and  (Password=@OldPassword)"
+            cmd.Parameters.AddWithValue("@NewPassword", BelveTec.HashPassword(NewPassword))
+            cmd.Parameters.AddWithValue("@UserID", UserID)
+            ' The stored hash is matched only when the old password gives it; NULL matches no row.
+            cmd.Parameters.AddWithValue("@OldPassword", If(BelveTec.VerifyPassword(Oldpassword, stored), CObj(stored), DBNull.Value))
+            Dim dr As SqlClient.SqlDataReader
             dr = cmd.ExecuteReader
             If dr.RecordsAffected = 1 Then
                 u.Result = True
@@ -629,7 +636,7 @@ Public Class User
         Dim dr As SqlClient.SqlDataReader = cmd.ExecuteReader()
         If dr.HasRows Then
             dr.Read()
-            password = dr("password").ToString()
+            password = BelveTec.NewPassword()
             Email = dr("Email").ToString()
         Else
             f.Result = False
@@ -650,7 +657,7 @@ Public Class User
         mail.IsBodyHtml = True
         mail.Body = "Hi, <br/><br/> Your Dalvelin account details are as followed.. <br/><br/>"
         mail.Body = mail.Body & "EMail - " & Email & " <br/>"
-        mail.Body = mail.Body & "Password - " & password & " <br/><br/><br/>"
+        mail.Body = mail.Body & "New Password - " & password & " <br/><br/><br/>"
         mail.Body = mail.Body & "Regards, <Br>Dalvelin Support "
         Try
             client.Send(mail)
@@ -659,8 +666,16 @@ Public Class User
             f.My_Error_message = "Unable to send details email for some system error, Please contact website Administrator."
             Return f
         End Try
+        ' The mailed password replaces the stored one only once the mail has gone.
+        cmd.Parameters.Clear()
+        cmd.CommandText = "update table_user set password=@Password where (email=@Email)"
+        cmd.Parameters.AddWithValue("@Password", BelveTec.HashPassword(password))
+        cmd.Parameters.AddWithValue("@Email", Email)
+        cn.Open()
+        cmd.ExecuteNonQuery()
+        cn.Close()
         f.Result = True
-        f.My_Error_message = "Password sent to registered email. <br />Please check your email inbox or spam folder."
+        f.My_Error_message = "New password sent to registered email. <br />Please check your email inbox or spam folder."
         Return f
     End Function
 
@@ -698,7 +713,7 @@ Public Class User
             mail.Body = mail.Body & "EMail - " & Email & "<br/>"
             mail.Body = mail.Body & "Verification Code - " & EmailVCode & " <br/><br/>"
             mail.Body = mail.Body & "You can also verify your email just clicking following link. <br/>"
-            mail.Body = mail.Body & "<a href='http://dalvelin.example/user/verifyEmail.aspx?email=" & Email & "&Vcode=" & EmailVCode & "'>Verify My Email</a> <br/><br/><br/>"
+            mail.Body = mail.Body & "<a href='http://dalvelin.example/user/verifyEmail.aspx?email=" & System.Web.HttpUtility.UrlEncode(Email) & "&Vcode=" & EmailVCode & "'>Verify My Email</a> <br/><br/><br/>"
             mail.Body = mail.Body & "Regards, <Br/> Dalvelin.example Support"
             client.Send(mail)
         Catch exception As Exception

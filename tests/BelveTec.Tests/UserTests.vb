@@ -20,6 +20,7 @@ Public Class UserTests
         Assert.True(created.Result, created.Sys_Error_message)
         Assert.Equal(name.Replace(" ", "_"), created.RoutUserName)
         Assert.InRange(created.UserID, 10000000L, 99999999L)
+        Assert.StartsWith("PBKDF2$", Scalar("select Password from table_user where UserID=@p0", created.UserID))
         Assert.Equal("Failed to login, Given email and password not matched.", User.SignIn_User(email, "bad", Dbcs).My_Error_message)
         Dim signedIn = User.SignIn_User(email, "pw1", Dbcs)
         Assert.Equal(created.UserID, signedIn.UserID)
@@ -51,6 +52,9 @@ Public Class UserTests
         Assert.Equal("ann.png", detail.BannerImage.ImageFileName)
         Assert.False(User.User_ChangeUserType("1", User.UserType.Member, Dbcs).Result)
         Assert.False(User.User_AddImageId("1", 5, Dbcs).Result)
+        Assert.True(User.User_AddBannerImageId(created.UserID, 0, Dbcs).Result)
+        Assert.Equal("", User.UserDetail_UserID(created.UserID, Dbcs).BannerImage.ImageFileName)
+        Assert.Equal("", User.UserDetail_RoutUserName(created.RoutUserName, Dbcs).BannerImage.ImageFileName)
     End Sub
 
     <Fact>
@@ -101,11 +105,15 @@ Public Class UserTests
     End Sub
 
     <Fact>
-    Public Sub RecoveryMailsThePassword()
+    Public Sub RecoveryMailsANewPassword()
         Dim email As String = Nothing
         NewMember(email, "secret9")
         Assert.True(User.SendPasswordRecoveryMail(email, ServiceEmail(), Dbcs).Result)
-        Assert.Contains("Password - secret9 ", MailTo(email))
+        Dim mail = MailTo(email)
+        Assert.DoesNotContain("secret9", mail)
+        Dim mailed = Text.RegularExpressions.Regex.Match(mail, "New Password - (\S+) ").Groups(1).Value
+        Assert.True(User.SignIn_User(email, mailed, Dbcs).Result)
+        Assert.False(User.SignIn_User(email, "secret9", Dbcs).Result)
         Dim unknown = User.SendPasswordRecoveryMail(Unique("none") & "@example.com", ServiceEmail(), Dbcs)
         Assert.False(unknown.Result)
         Assert.StartsWith("This Email is not associate with any account.", unknown.My_Error_message)

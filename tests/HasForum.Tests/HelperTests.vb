@@ -19,6 +19,6 @@ Public Class HelperTests
         Next
         Assert.True(HasForum.ValidEmail("ann.lee@mail.example.com"))
         Assert.False(HasForum.ValidEmail("ann@example"))
-        Assert.False(HasForum.ValidEmail("1ann@example.com"))
+        Assert.False(HasForum.ValidEmail(".ann@example.com"))
     End Sub
 End Class

@@ -6,6 +6,7 @@ Public Class UserTests
     Public Sub MemberJoinsSignsInEditsAndChangesPassword()
         Dim name = Unique("ann")
         Assert.True(MyUser.Create_User(name, "pw1", "Member", name & "@example.com", Dbcs).Result)
+        Assert.StartsWith("PBKDF2$", Scalar("select Password from table_user where UserName=@p0", name))
         Assert.False(MyUser.Create_User(name, "pw2", "Member", "other@example.com", Dbcs).Result)
         Dim signedIn = MyUser.SignIn_User(name, "pw1", Dbcs)
         Assert.True(signedIn.Result)
@@ -20,6 +21,7 @@ Public Class UserTests
         Assert.True(MyUser.SignIn_User(name, "pw1", Dbcs).Result)
         Assert.True(MyUser.ChangePassword_User(name, "pw1", "pw2", Dbcs).Result)
         Assert.True(MyUser.SignIn_User(name, "pw2", Dbcs).Result)
+        Assert.False(MyUser.SignIn_User(name, CStr(Scalar("select Password from table_user where UserName=@p0", name)), Dbcs).Result)
         Assert.False(MyUser.GetDetail_User(Unique("nobody"), Dbcs).Result)
     End Sub
 
@@ -62,16 +64,20 @@ Public Class UserTests
     End Sub
 
     <Fact>
-    Public Sub RecoveryMailsTheMembersDetails()
+    Public Sub RecoveryMailsANewPassword()
         AddNoreplyAccount()
         Dim byMail = Unique("dan")
         MyUser.Create_User(byMail, "secret1", "Member", byMail & "@example.com", Dbcs)
         Assert.True(MyUser.SendAccountRecoveryMail("", byMail & "@example.com", "forum.example", Dbcs).Result)
-        Assert.Contains("UserName -" & byMail & ",<br>Password -secret1,", MailTo(byMail & "@example.com"))
+        Dim mail = MailTo(byMail & "@example.com")
+        Assert.DoesNotContain("secret1", mail)
+        Dim mailed = Text.RegularExpressions.Regex.Match(mail, "UserName -" & byMail & ",<br>New Password -([^,]+),").Groups(1).Value
+        Assert.True(MyUser.SignIn_User(byMail, mailed, Dbcs).Result)
+        Assert.False(MyUser.SignIn_User(byMail, "secret1", Dbcs).Result)
         Dim byName = Unique("eve")
         MyUser.Create_User(byName, "secret2", "Member", byName & "@example.com", Dbcs)
         Assert.True(MyUser.SendAccountRecoveryMail(byName, "", "forum.example", Dbcs).Result)
-        Assert.Contains("Password -secret2,", MailTo(byName & "@example.com"))
+        Assert.Contains("New Password -", MailTo(byName & "@example.com"))
         Dim unknown = MyUser.SendAccountRecoveryMail(Unique("nobody"), "nobody@example.com", "forum.example", Dbcs)
         Assert.False(unknown.Result)
         Assert.StartsWith("This Email/UserName does not have any account.", unknown.My_Error_message)
@@ -105,5 +111,7 @@ Public Class UserTests
         Assert.Equal("77", read.ImageID)
         Assert.Equal(MyUserWall.UserWallVisibleToEnum.Followers, read.VisibleTo)
         Assert.False(MyUserWall.Get_wallDetails("1", Dbcs).Result)
+        Dim unset = MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.Text, "Hi", "Body", "~/y", "", "ann", Nothing, Dbcs)
+        Assert.True(MyUserWall.Get_wallDetails(unset.Id, Dbcs).Result)
     End Sub
 End Class
