@@ -66,6 +66,10 @@ Public Class ContentTests
         Assert.True(added.Result)
         Assert.Equal(added.TagId, Tag.CheckandAddTag(name, Dbcs).TagId)
         Assert.Equal("Failed to add new tag, tag may allready exist.", Tag.AddTag(name, Dbcs).My_Error_message)
+        ' With one pooled connection, each failed insert must give its connection back.
+        Dim onePool = Dbcs & ";Max Pool Size=1;Connect Timeout=2"
+        Assert.False(Tag.AddTag(name, onePool).Result)
+        Assert.False(Tag.AddTag(name, onePool).Result)
         Dim other = Tag.AddTag(Unique("tag"), Dbcs)
         Assert.True(other.Result)
         Assert.Equal(added.TagId, Tag.GetDetails_BYTagName(name, Dbcs).TagId)

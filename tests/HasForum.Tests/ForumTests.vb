@@ -57,6 +57,8 @@ Public Class ForumTests
         Dim taken = MyTopic.Create_Topic(heading, "Body", "ann", forum, "EveryOne", "", Dbcs)
         Assert.False(taken.Result)
         Assert.Equal("Failed to submit topic.", taken.My_Error_message)
+        ' With one pooled connection, a failed insert must give its connection back.
+        Assert.False(MyTopic.Create_Topic(heading, "Body", "ann", forum, "EveryOne", "", Dbcs & ";Max Pool Size=1;Connect Timeout=2").Result)
     End Sub
 
     <Fact>
