@@ -63,13 +63,8 @@ Public Class HasForum
     ''' over a random 16-byte salt, so the password itself is never kept.
     ''' </summary>
     Public Shared Function HashPassword(ByVal password As String) As String
-        Dim salt(15) As Byte
-        Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
-            rng.GetBytes(salt)
-        End Using
-        Using kdf As New Security.Cryptography.Rfc2898DeriveBytes(If(password, ""), salt, 10000, Security.Cryptography.HashAlgorithmName.SHA256)
-            Return "PBKDF2$10000$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(kdf.GetBytes(32))
-        End Using
+        Dim salt() As Byte = RandomBytes(16)
+        Return "PBKDF2$10000$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(DeriveKey(password, salt, 10000, 32))
     End Function
 
     ''' <summary>
@@ -81,10 +76,7 @@ Public Class HasForum
         Dim parts() As String = stored.Split("$"c)
         If parts.Length <> 4 OrElse parts(0) <> "PBKDF2" Then Return If(password, "") = stored
         Dim expected() As Byte = Convert.FromBase64String(parts(3))
-        Dim actual() As Byte
-        Using kdf As New Security.Cryptography.Rfc2898DeriveBytes(If(password, ""), Convert.FromBase64String(parts(2)), CInt(parts(1)), Security.Cryptography.HashAlgorithmName.SHA256)
-            actual = kdf.GetBytes(expected.Length)
-        End Using
+        Dim actual() As Byte = DeriveKey(password, Convert.FromBase64String(parts(2)), CInt(parts(1)), expected.Length)
         Dim difference As Integer = 0
         For i = 0 To expected.Length - 1
             difference = difference Or (expected(i) Xor actual(i))
@@ -96,11 +88,22 @@ Public Class HasForum
     ''' A random 12-character password from the cryptographic generator, for account recovery.
     ''' </summary>
     Public Shared Function NewPassword() As String
-        Dim bytes(8) As Byte
+        Return Convert.ToBase64String(RandomBytes(9)).Replace("+", "x").Replace("/", "y")
+    End Function
+
+    ''' <summary>PBKDF2 with HMAC-SHA256, the one algorithm HashPassword and VerifyPassword share.</summary>
+    Private Shared Function DeriveKey(ByVal password As String, ByVal salt() As Byte, ByVal iterations As Integer, ByVal length As Integer) As Byte()
+        Using kdf As New Security.Cryptography.Rfc2898DeriveBytes(If(password, ""), salt, iterations, Security.Cryptography.HashAlgorithmName.SHA256)
+            Return kdf.GetBytes(length)
+        End Using
+    End Function
+
+    Private Shared Function RandomBytes(ByVal count As Integer) As Byte()
+        Dim bytes(count - 1) As Byte
         Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
             rng.GetBytes(bytes)
         End Using
-        Return Convert.ToBase64String(bytes).Replace("+", "x").Replace("/", "y")
+        Return bytes
     End Function
 
     Public Structure StructureResult
