@@ -34,14 +34,14 @@ Public Class HasForum
 
     Public Shared Function GetRandomNumber(ByVal vnMinimumNumber As Integer, ByVal vnMaximumNumber As Integer) As Integer
         'to generate random number, exactly what the name says, random number
-        Dim CityName As Integer
+        Dim RandomNumber As Integer
         ' Reseeds from the system timer on every call.
         Randomize()
 
         ' Rnd is in [0,1), so the result stays within min..max inclusive; for 10000..99999,
         ' 90000*Rnd+10000 gives 10000 to 99999.
-        CityName = Int((vnMaximumNumber - vnMinimumNumber + 1) * Rnd() + vnMinimumNumber)
-        Return CityName
+        RandomNumber = Int((vnMaximumNumber - vnMinimumNumber + 1) * Rnd() + vnMinimumNumber)
+        Return RandomNumber
     End Function
 
     Public Shared Function ValidEmail(ByVal emailAddress As String) As Boolean

@@ -20,7 +20,7 @@ Public Class MyEmailAccount
     ''' Result is False when no row matches, and every other field then stays Nothing.
     ''' </summary>
     Public Shared Function GetDetail_EmailAccount(ByVal EmailName As String, ByVal dbcs As String) As StructureEmailAccount
-        Dim onjStructureEmailAccount As New StructureEmailAccount
+        Dim oStructureEmailAccount As New StructureEmailAccount
         Dim lcConnection As New SqlConnection(dbcs)
         Dim lcCommand As SqlCommand = lcConnection.CreateCommand()
 
@@ -34,24 +34,24 @@ Public Class MyEmailAccount
             If lcSelectedRowCollection.HasRows Then
                 ' Only the first matching row is read.
                 lcSelectedRowCollection.Read()
-                onjStructureEmailAccount.Result = True
+                oStructureEmailAccount.Result = True
                 ' The name comes from the argument, not from the row.
-                onjStructureEmailAccount.EmailName = EmailName
+                oStructureEmailAccount.EmailName = EmailName
                 ' A NULL column makes this implicit String conversion throw.
-                onjStructureEmailAccount.EmailAddress = lcSelectedRowCollection("EmailAddress")
-                onjStructureEmailAccount.Host = lcSelectedRowCollection("Host")
-                onjStructureEmailAccount.Port = lcSelectedRowCollection("Port")
-                onjStructureEmailAccount.User = lcSelectedRowCollection("User")
-                onjStructureEmailAccount.Password = lcSelectedRowCollection("Password")
+                oStructureEmailAccount.EmailAddress = lcSelectedRowCollection("EmailAddress")
+                oStructureEmailAccount.Host = lcSelectedRowCollection("Host")
+                oStructureEmailAccount.Port = lcSelectedRowCollection("Port")
+                oStructureEmailAccount.User = lcSelectedRowCollection("User")
+                oStructureEmailAccount.Password = lcSelectedRowCollection("Password")
             Else
-                onjStructureEmailAccount.Result = False
+                oStructureEmailAccount.Result = False
             End If
         Finally
             lcSelectedRowCollection.Close()
             lcConnection.Close()
         End Try
 
-        Return onjStructureEmailAccount
+        Return oStructureEmailAccount
     End Function
 
 End Class

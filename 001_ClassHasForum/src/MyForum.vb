@@ -56,28 +56,28 @@ Public Class MyForum
             Return MYReturn
         End If
 
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
 
         ' Same route rule as custom pages: "Help Desk" becomes "Help-Desk".
         Dim ForumRoutHeading As String = forumName.Trim().Replace(" ", "-")
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "insert into table_forum (ForumRoutHeading, ForumName, Drescption, board, VisibleTo, CreateDate, username ) values(@ForumRoutHeading, @ForumName, @Drescption, @Board, @VisibleTo, @CreateDate, @UserName)"
-        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", ForumRoutHeading)
-        Sqlstring.Parameters.AddWithValue("@ForumName", forumName.Trim)
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "insert into table_forum (ForumRoutHeading, ForumName, Drescption, board, VisibleTo, CreateDate, username ) values(@ForumRoutHeading, @ForumName, @Drescption, @Board, @VisibleTo, @CreateDate, @UserName)"
+        sqlcmd.Parameters.AddWithValue("@ForumRoutHeading", ForumRoutHeading)
+        sqlcmd.Parameters.AddWithValue("@ForumName", forumName.Trim)
         ' Drescption is trimmed directly, so it must not be Nothing.
-        Sqlstring.Parameters.AddWithValue("@Drescption", Drescption.Trim)
-        Sqlstring.Parameters.AddWithValue("@Board", If(Board, ""))
-        Sqlstring.Parameters.AddWithValue("@VisibleTo", If(VisibleTo, ""))
-        Sqlstring.Parameters.AddWithValue("@CreateDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
-        Sqlstring.Parameters.AddWithValue("@UserName", UserName)
+        sqlcmd.Parameters.AddWithValue("@Drescption", Drescption.Trim)
+        sqlcmd.Parameters.AddWithValue("@Board", If(Board, ""))
+        sqlcmd.Parameters.AddWithValue("@VisibleTo", If(VisibleTo, ""))
+        sqlcmd.Parameters.AddWithValue("@CreateDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
+        sqlcmd.Parameters.AddWithValue("@UserName", UserName)
         ' Database errors reach the caller, after the connection is closed, before any activity or
         ' wall post is written.
         sqlcon.Open()
         Try
-            MyReader = Sqlstring.ExecuteReader
+            MyReader = sqlcmd.ExecuteReader
         Catch
             sqlcon.Close()
             Throw
@@ -101,15 +101,15 @@ Public Class MyForum
     ''' </summary>
     Public Shared Function Get_Forum(ForumRoutHeading As String, DBCS As String) As StructureForum
         Dim MYReturn As New StructureForum
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "select * from table_forum where ForumRoutHeading=@ForumRoutHeading"
-        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "select * from table_forum where ForumRoutHeading=@ForumRoutHeading"
+        sqlcmd.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
         sqlcon.Open()
-        MyReader = Sqlstring.ExecuteReader
+        MyReader = sqlcmd.ExecuteReader
         If MyReader.HasRows Then
             MyReader.Read()
             MYReturn.Result = True
@@ -133,18 +133,18 @@ Public Class MyForum
     ''' reaches the caller.
     ''' </summary>
     Public Shared Function SetVisibleTo_Forum(ForumRoutHeading As String, VisibleTo As ForumVisibleToEnum, DBCS As String) As StructureForum
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         Dim MYReturn As New StructureForum
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "Update table_forum set VisibleTo=@VisibleTo where ForumRoutHeading=@ForumRoutHeading"
-        Sqlstring.Parameters.AddWithValue("@VisibleTo", VisibleTo.ToString)
-        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "Update table_forum set VisibleTo=@VisibleTo where ForumRoutHeading=@ForumRoutHeading"
+        sqlcmd.Parameters.AddWithValue("@VisibleTo", VisibleTo.ToString)
+        sqlcmd.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
         sqlcon.Open()
         Try
-            MyReader = Sqlstring.ExecuteReader
+            MyReader = sqlcmd.ExecuteReader
             MyReader.Close()
             sqlcon.Close()
             MYReturn.Result = True
@@ -157,18 +157,18 @@ Public Class MyForum
     ''' Same contract as SetVisibleTo_Forum; the status is stored by enum name.
     ''' </summary>
     Public Shared Function SetStatus_Forum(ForumRoutHeading As String, Status As ForumStatusEnum, DBCS As String) As StructureForum
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         Dim MYReturn As New StructureForum
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "Update table_forum set status=@Status where ForumRoutHeading=@ForumRoutHeading"
-        Sqlstring.Parameters.AddWithValue("@Status", Status.ToString)
-        Sqlstring.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "Update table_forum set status=@Status where ForumRoutHeading=@ForumRoutHeading"
+        sqlcmd.Parameters.AddWithValue("@Status", Status.ToString)
+        sqlcmd.Parameters.AddWithValue("@ForumRoutHeading", If(ForumRoutHeading, ""))
         sqlcon.Open()
         Try
-            MyReader = Sqlstring.ExecuteReader
+            MyReader = sqlcmd.ExecuteReader
             MyReader.Close()
             sqlcon.Close()
             MYReturn.Result = True

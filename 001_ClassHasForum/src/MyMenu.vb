@@ -25,16 +25,16 @@ Public Class MyMenu
     ''' </summary>
     Public Shared Function NewMenuID(DBCS As String) As String
         Dim Menuid As String = GetRandomNumber(10000, 99999)
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
 
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "SELECT * FROM table_Menu where menuId=@MenuId"
-        Sqlstring.Parameters.AddWithValue("@MenuId", Trim(Menuid))
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "SELECT * FROM table_Menu where menuId=@MenuId"
+        sqlcmd.Parameters.AddWithValue("@MenuId", Trim(Menuid))
         sqlcon.Open()
-        MyReader = Sqlstring.ExecuteReader
+        MyReader = sqlcmd.ExecuteReader
         If MyReader.HasRows Then
             Menuid = NewMenuID(DBCS)
         End If
@@ -69,26 +69,26 @@ Public Class MyMenu
             End If
 
         End If
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
 
         ' The id is checked in NewMenuID and then inserted here on a separate connection.
         Dim MenuID As String = NewMenuID(DBCS)
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
+        sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()
-        Sqlstring.CommandText = "insert into table_Menu (Menuid, MenuText, MenuTarget, MenuPosition, ParentId, menuDept,menuvaluepath, MenuGroup) values(@MenuId, @MenuText, @MenuTarget, @MenuPosition, @ParentId, @menuDept, @menuvaluepath, @MenuGroup)"
-        Sqlstring.Parameters.AddWithValue("@MenuId", MenuID)
-        Sqlstring.Parameters.AddWithValue("@MenuText", If(MenuText, ""))
-        Sqlstring.Parameters.AddWithValue("@MenuTarget", If(MenuTarget, ""))
-        Sqlstring.Parameters.AddWithValue("@MenuPosition", MenuPosition)
-        Sqlstring.Parameters.AddWithValue("@ParentId", If(MyParent.MenuID, ""))
+        sqlcmd.CommandText = "insert into table_Menu (Menuid, MenuText, MenuTarget, MenuPosition, ParentId, menuDept,menuvaluepath, MenuGroup) values(@MenuId, @MenuText, @MenuTarget, @MenuPosition, @ParentId, @menuDept, @menuvaluepath, @MenuGroup)"
+        sqlcmd.Parameters.AddWithValue("@MenuId", MenuID)
+        sqlcmd.Parameters.AddWithValue("@MenuText", If(MenuText, ""))
+        sqlcmd.Parameters.AddWithValue("@MenuTarget", If(MenuTarget, ""))
+        sqlcmd.Parameters.AddWithValue("@MenuPosition", MenuPosition)
+        sqlcmd.Parameters.AddWithValue("@ParentId", If(MyParent.MenuID, ""))
         ' Depth is one more than the parent's. A missing parent gives -1 + 1 = 0.
-        Sqlstring.Parameters.AddWithValue("@menuDept", MyParent.menuDept + 1)
-        Sqlstring.Parameters.AddWithValue("@menuvaluepath", If(mypath, ""))
-        Sqlstring.Parameters.AddWithValue("@MenuGroup", If(MenuGroup, ""))
-        MyReader = Sqlstring.ExecuteReader
+        sqlcmd.Parameters.AddWithValue("@menuDept", MyParent.menuDept + 1)
+        sqlcmd.Parameters.AddWithValue("@menuvaluepath", If(mypath, ""))
+        sqlcmd.Parameters.AddWithValue("@MenuGroup", If(MenuGroup, ""))
+        MyReader = sqlcmd.ExecuteReader
         MYReturn.Result = True
         MYReturn.MenuID = MenuID
         MyReader.Close()
@@ -103,16 +103,16 @@ Public Class MyMenu
     End Function
     Public Shared Function Get_Menu(MenuId As String, DBCS As String) As StructureMenu
         Dim MYReturn As New StructureMenu
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         Dim SpareMenuId As String = NewMenuID(DBCS)
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
+        sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()
-        Sqlstring.CommandText = "select * from table_Menu where menuid=@MenuId"
-        Sqlstring.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
-        MyReader = Sqlstring.ExecuteReader
+        sqlcmd.CommandText = "select * from table_Menu where menuid=@MenuId"
+        sqlcmd.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
+        MyReader = sqlcmd.ExecuteReader
 
         If MyReader.HasRows Then
             MyReader.Read()
@@ -140,15 +140,15 @@ Public Class MyMenu
     ''' </summary>
     Public Shared Function Delete_Menu(MenuId As String, DBCS As String) As StructureMenu
         Dim MYReturn As New StructureMenu
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
+        sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()
-        Sqlstring.CommandText = "select * from table_Menu where ParentId=@MenuId"
-        Sqlstring.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
-        MyReader = Sqlstring.ExecuteReader
+        sqlcmd.CommandText = "select * from table_Menu where ParentId=@MenuId"
+        sqlcmd.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
+        MyReader = sqlcmd.ExecuteReader
         If MyReader.HasRows Then
 
             While MyReader.Read
@@ -157,8 +157,8 @@ Public Class MyMenu
         End If
         MyReader.Close()
         ' The command is reused, so @MenuId is still bound to this item's id.
-        Sqlstring.CommandText = "delete from table_Menu where MenuID=@MenuId"
-        MyReader = Sqlstring.ExecuteReader
+        sqlcmd.CommandText = "delete from table_Menu where MenuID=@MenuId"
+        MyReader = sqlcmd.ExecuteReader
         MyReader.Close()
         sqlcon.Close()
         Return MYReturn
@@ -168,17 +168,17 @@ Public Class MyMenu
     ''' changes nothing, and Result is not set.
     ''' </summary>
     Public Shared Function Set_MenuPosition(MenuId As String, position As String, DBCS As String) As StructureMenu
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         Dim MYReturn As New StructureMenu
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
+        sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()
-        Sqlstring.CommandText = "update table_Menu set MenuPosition=@Position where menuid=@MenuId"
-        Sqlstring.Parameters.AddWithValue("@Position", If(position, ""))
-        Sqlstring.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
-        MyReader = Sqlstring.ExecuteReader
+        sqlcmd.CommandText = "update table_Menu set MenuPosition=@Position where menuid=@MenuId"
+        sqlcmd.Parameters.AddWithValue("@Position", If(position, ""))
+        sqlcmd.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
+        MyReader = sqlcmd.ExecuteReader
         MyReader.Close()
         sqlcon.Close()
         Return MYReturn
@@ -187,17 +187,17 @@ Public Class MyMenu
     ''' As with Set_MenuPosition, an id with no row changes nothing, and Result is not set.
     ''' </summary>
     Public Shared Function Set_MenuTarget(MenuId As String, MenuTarget As String, DBCS As String) As StructureMenu
-        Dim Sqlstring As SqlClient.SqlCommand
+        Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
         Dim MYReturn As New StructureMenu
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
+        sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()
-        Sqlstring.CommandText = "update table_Menu set MenuTarget=@MenuTarget where menuid=@MenuId"
-        Sqlstring.Parameters.AddWithValue("@MenuTarget", If(MenuTarget, ""))
-        Sqlstring.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
-        MyReader = Sqlstring.ExecuteReader
+        sqlcmd.CommandText = "update table_Menu set MenuTarget=@MenuTarget where menuid=@MenuId"
+        sqlcmd.Parameters.AddWithValue("@MenuTarget", If(MenuTarget, ""))
+        sqlcmd.Parameters.AddWithValue("@MenuId", If(MenuId, ""))
+        MyReader = sqlcmd.ExecuteReader
         MyReader.Close()
         sqlcon.Close()
         Return MYReturn

@@ -62,37 +62,37 @@ Public Class MyPages
             Return MYReturn
         End If
 
-        Dim Sqlstring As SqlCommand
+        Dim sqlcmd As SqlCommand
         Dim sqlcon As SqlConnection
         Dim MyReader As SqlDataReader
-        Dim PagNum As String
+        Dim RoutHeading As String
         Dim ex As Exception
         ' The route is the trimmed heading with each space turned into a hyphen. "  My First Page
         ' " becomes "My-First-Page" and "A  B" becomes "A--B". "A B" and "A-B" both give "A-B".
-        PagNum = Heading.Trim().Replace(" ", "-")
+        RoutHeading = Heading.Trim().Replace(" ", "-")
 
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "insert into table_CustomPage (RoutHeading, Heading, MetaTitle, MetaDrescption, Metakeyword, pageBody, Username, masterLayOut, PostDate) values(@RoutHeading, @Heading, @MetaTitle, @MetaDrescption, @Metakeyword, @PageBody, @UserName, @masterLayOut, @PostDate)"
-        Sqlstring.Parameters.AddWithValue("@RoutHeading", PagNum)
-        Sqlstring.Parameters.AddWithValue("@Heading", Heading.Trim)
-        Sqlstring.Parameters.AddWithValue("@MetaTitle", Trim(MetaTitle))
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "insert into table_CustomPage (RoutHeading, Heading, MetaTitle, MetaDrescption, Metakeyword, pageBody, Username, masterLayOut, PostDate) values(@RoutHeading, @Heading, @MetaTitle, @MetaDrescption, @Metakeyword, @PageBody, @UserName, @masterLayOut, @PostDate)"
+        sqlcmd.Parameters.AddWithValue("@RoutHeading", RoutHeading)
+        sqlcmd.Parameters.AddWithValue("@Heading", Heading.Trim)
+        sqlcmd.Parameters.AddWithValue("@MetaTitle", Trim(MetaTitle))
         ' Optional fields that are Nothing are stored as empty strings.
-        Sqlstring.Parameters.AddWithValue("@MetaDrescption", If(metaDrescption, ""))
-        Sqlstring.Parameters.AddWithValue("@Metakeyword", If(Metakeyword, ""))
-        Sqlstring.Parameters.AddWithValue("@PageBody", PageBody)
-        Sqlstring.Parameters.AddWithValue("@UserName", UserName)
-        Sqlstring.Parameters.AddWithValue("@masterLayOut", If(masterLayOut, ""))
+        sqlcmd.Parameters.AddWithValue("@MetaDrescption", If(metaDrescption, ""))
+        sqlcmd.Parameters.AddWithValue("@Metakeyword", If(Metakeyword, ""))
+        sqlcmd.Parameters.AddWithValue("@PageBody", PageBody)
+        sqlcmd.Parameters.AddWithValue("@UserName", UserName)
+        sqlcmd.Parameters.AddWithValue("@masterLayOut", If(masterLayOut, ""))
         ' The post time comes from GetServerGateTime(DBCS), not the local clock. It is sent as
         ' text to whole seconds.
-        Sqlstring.Parameters.AddWithValue("@PostDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
+        sqlcmd.Parameters.AddWithValue("@PostDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
         ' Only the open and the insert are inside Try. A failure returns its message and skips the
         ' activity log, so only stored pages are logged.
         Try
             sqlcon.Open()
-            MyReader = Sqlstring.ExecuteReader
+            MyReader = sqlcmd.ExecuteReader
             MYReturn.Result = True
-            MYReturn.RoutHeading = PagNum
+            MYReturn.RoutHeading = RoutHeading
             MyReader.Close()
             sqlcon.Close()
         Catch ex
@@ -104,7 +104,7 @@ Public Class MyPages
         Dim ActivityType As String = "CustomPage"
         Dim ActivityText As String = "New Page Created by " & UserName
         ' The page route is logged as the activity topic.
-        MyActivity.Create_Activity(UserName, ActivityType, PagNum, ActivityText, DBCS, "Information")
+        MyActivity.Create_Activity(UserName, ActivityType, RoutHeading, ActivityText, DBCS, "Information")
         Return MYReturn
     End Function
     ''' <summary>
@@ -113,15 +113,15 @@ Public Class MyPages
     ''' </summary>
     Public Shared Function Get_CustomPage(RoutHeading As String, DBCS As String) As StructureCustomPage
         Dim MYReturn As New StructureCustomPage
-        Dim Sqlstring As SqlCommand
+        Dim sqlcmd As SqlCommand
         Dim sqlcon As SqlConnection
         Dim MyReader As SqlDataReader
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
-        Sqlstring.CommandText = "SELECT * from table_CustomPage where RoutHeading=@RoutHeading"
-        Sqlstring.Parameters.AddWithValue("@RoutHeading", Trim(RoutHeading))
+        sqlcmd = sqlcon.CreateCommand
+        sqlcmd.CommandText = "SELECT * from table_CustomPage where RoutHeading=@RoutHeading"
+        sqlcmd.Parameters.AddWithValue("@RoutHeading", Trim(RoutHeading))
         sqlcon.Open()
-        MyReader = Sqlstring.ExecuteReader
+        MyReader = sqlcmd.ExecuteReader
         If MyReader.HasRows Then
             MyReader.Read()
             MYReturn.RoutHeading = MyReader("RoutHeading")
@@ -153,27 +153,27 @@ Public Class MyPages
         If Trim(UserName) = "" Then
             UserName = "Guest"
         End If
-        Dim Sqlstring As SqlCommand
+        Dim sqlcmd As SqlCommand
         Dim sqlcon As SqlConnection
         Dim MyReader As SqlDataReader
 
         sqlcon = New SqlClient.SqlConnection(DBCS)
-        Sqlstring = sqlcon.CreateCommand
+        sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()
         ' Every column is overwritten, so UserName and PostDate record the last editor and the
         ' time of the edit.
-        Sqlstring.CommandText = "update table_CustomPage set Heading=@Heading, MetaTitle=@MetaTitle, MetaDrescption=@MetaDrescption, Metakeyword=@Metakeyword, pageBody=@PageBody, Username=@UserName, masterLayOut=@masterLayOut, PostDate=@PostDate where RoutHeading=@RoutHeading"
-        Sqlstring.Parameters.AddWithValue("@Heading", Trim(Heading))
-        Sqlstring.Parameters.AddWithValue("@MetaTitle", Trim(MetaTitle))
-        Sqlstring.Parameters.AddWithValue("@MetaDrescption", If(metaDrescption, ""))
-        Sqlstring.Parameters.AddWithValue("@Metakeyword", If(Metakeyword, ""))
-        Sqlstring.Parameters.AddWithValue("@PageBody", If(PageBody, ""))
-        Sqlstring.Parameters.AddWithValue("@UserName", UserName)
-        Sqlstring.Parameters.AddWithValue("@masterLayOut", If(masterLayOut, ""))
-        Sqlstring.Parameters.AddWithValue("@PostDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
-        Sqlstring.Parameters.AddWithValue("@RoutHeading", If(RoutHeading, ""))
+        sqlcmd.CommandText = "update table_CustomPage set Heading=@Heading, MetaTitle=@MetaTitle, MetaDrescption=@MetaDrescption, Metakeyword=@Metakeyword, pageBody=@PageBody, Username=@UserName, masterLayOut=@masterLayOut, PostDate=@PostDate where RoutHeading=@RoutHeading"
+        sqlcmd.Parameters.AddWithValue("@Heading", Trim(Heading))
+        sqlcmd.Parameters.AddWithValue("@MetaTitle", Trim(MetaTitle))
+        sqlcmd.Parameters.AddWithValue("@MetaDrescption", If(metaDrescption, ""))
+        sqlcmd.Parameters.AddWithValue("@Metakeyword", If(Metakeyword, ""))
+        sqlcmd.Parameters.AddWithValue("@PageBody", If(PageBody, ""))
+        sqlcmd.Parameters.AddWithValue("@UserName", UserName)
+        sqlcmd.Parameters.AddWithValue("@masterLayOut", If(masterLayOut, ""))
+        sqlcmd.Parameters.AddWithValue("@PostDate", GetServerGateTime(DBCS).ToString("yyyy-MM-ddTHH:mm:ss"))
+        sqlcmd.Parameters.AddWithValue("@RoutHeading", If(RoutHeading, ""))
         ' Result is set True however many rows matched, and the activity is logged either way.
-        MyReader = Sqlstring.ExecuteReader
+        MyReader = sqlcmd.ExecuteReader
         MYReturn.Result = True
         MYReturn.RoutHeading = RoutHeading
         MyReader.Close()
