@@ -86,9 +86,7 @@ Public Class MyForum
         MYReturn.ForumRoutHeading = ForumRoutHeading
         MyReader.Close()
         sqlcon.Close()
-        Dim ActivityType As String = "Forum"
-        Dim ActivityText As String = "New Forum Created by " & UserName
-        MyActivity.Create_Activity(UserName, ActivityType, ForumRoutHeading, ActivityText, DBCS, "Information")
+        MyActivity.Create_Activity(UserName, "Forum", ForumRoutHeading, "New Forum Created by " & UserName, DBCS, "Information")
         ' The wall post links to the new forum by its route and uses the untrimmed forum name as
         ' its heading.
         MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, forumName, Drescption, "~/forum/" & ForumRoutHeading, "", UserName, 0, DBCS)

@@ -93,12 +93,8 @@ Public Class MyMenu
         MYReturn.MenuID = MenuID
         MyReader.Close()
         sqlcon.Close()
-        Dim ActivityBy As String = " "
-        Dim ActivityType As String = "Topic"
-        Dim ActivityTopic As String = " "
-        Dim ActivityText As String = "New menu Created"
         ' This activity records no user and no topic.
-        MyActivity.Create_Activity(ActivityBy, ActivityType, ActivityTopic, ActivityText, DBCS, "Information")
+        MyActivity.Create_Activity(" ", "Topic", " ", "New menu Created", DBCS, "Information")
         Return MYReturn
     End Function
     Public Shared Function Get_Menu(MenuId As String, DBCS As String) As StructureMenu
@@ -106,7 +102,6 @@ Public Class MyMenu
         Dim sqlcmd As SqlClient.SqlCommand
         Dim sqlcon As SqlClient.SqlConnection
         Dim MyReader As SqlClient.SqlDataReader
-        Dim SpareMenuId As String = NewMenuID(DBCS)
         sqlcon = New SqlClient.SqlConnection(DBCS)
         sqlcmd = sqlcon.CreateCommand
         sqlcon.Open()

@@ -66,7 +66,6 @@ Public Class MyPages
         Dim sqlcon As SqlConnection
         Dim MyReader As SqlDataReader
         Dim RoutHeading As String
-        Dim ex As Exception
         ' The route is the trimmed heading with each space turned into a hyphen. "  My First Page
         ' " becomes "My-First-Page" and "A  B" becomes "A--B". "A B" and "A-B" both give "A-B".
         RoutHeading = Heading.Trim().Replace(" ", "-")
@@ -95,16 +94,14 @@ Public Class MyPages
             MYReturn.RoutHeading = RoutHeading
             MyReader.Close()
             sqlcon.Close()
-        Catch ex
+        Catch ex As Exception
             MYReturn.Result = False
             MYReturn.My_Error_message = ex.Message
             sqlcon.Close()
             Return MYReturn
         End Try
-        Dim ActivityType As String = "CustomPage"
-        Dim ActivityText As String = "New Page Created by " & UserName
         ' The page route is logged as the activity topic.
-        MyActivity.Create_Activity(UserName, ActivityType, RoutHeading, ActivityText, DBCS, "Information")
+        MyActivity.Create_Activity(UserName, "CustomPage", RoutHeading, "New Page Created by " & UserName, DBCS, "Information")
         Return MYReturn
     End Function
     ''' <summary>
@@ -178,9 +175,7 @@ Public Class MyPages
         MYReturn.RoutHeading = RoutHeading
         MyReader.Close()
         sqlcon.Close()
-        Dim ActivityType As String = "CustomPage"
-        Dim ActivityText As String = "Custom Page Edited by " & UserName
-        MyActivity.Create_Activity(UserName, ActivityType, RoutHeading, ActivityText, DBCS, "Information")
+        MyActivity.Create_Activity(UserName, "CustomPage", RoutHeading, "Custom Page Edited by " & UserName, DBCS, "Information")
         Return MYReturn
     End Function
 End Class

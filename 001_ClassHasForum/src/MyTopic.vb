@@ -97,10 +97,8 @@ Public Class MyTopic
                 ST.My_Error_message = "Failed to submit topic."
                 ST.Sys_Error_message = ex.Message
 
-                Dim AT As String = "Topic"
-                Dim AD As String = ex.Message
                 con.Close()
-                MyActivity.Create_Activity(username, AT, TopicRoutHeading, AD, DBCS, "Error")
+                MyActivity.Create_Activity(username, "Topic", TopicRoutHeading, ex.Message, DBCS, "Error")
                 Return ST
 
             End Try
@@ -123,15 +121,12 @@ Public Class MyTopic
             End Try
 
             'doing activity
-            Dim AT1 As String = "Topic"
-            Dim AD1 As String = "New Topic Created by " & username
-
-            MyActivity.Create_Activity(username, AT1, TopicRoutHeading, AD1, DBCS, "Information")
+            MyActivity.Create_Activity(username, "Topic", TopicRoutHeading, "New Topic Created by " & username, DBCS, "Information")
 
 
 
             'updating wall after new topic created.
-            MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, "" & heading & "", "" & body & "", "~/topic/" & TopicRoutHeading & "", "", username, 0, DBCS)
+            MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, heading, body, "~/topic/" & TopicRoutHeading, "", username, 0, DBCS)
 
 
         End If

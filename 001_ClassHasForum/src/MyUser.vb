@@ -38,7 +38,7 @@ Public Class MyUser
         AddParameter(cmd, "@Password", HasForum.HashPassword(password))
         AddParameter(cmd, "@UserType", usertype)
         AddParameter(cmd, "@Email", email)
-        AddParameter(cmd, "@EmailVcode", CStr(HasForum.GetRandomNumber("10000000", "99999999")))
+        AddParameter(cmd, "@EmailVcode", CStr(HasForum.GetRandomNumber(10000000, 99999999)))
 
         Try
             con.Open()
@@ -57,10 +57,7 @@ Public Class MyUser
         End Try
 
 
-        Dim AT As String = "User"
-        Dim AD As String = "New User Joined"
-
-        MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
+        MyActivity.Create_Activity(UserName, "User", UserName, "New User Joined", dbcs, "Information")
 
 
         Return SU
@@ -101,10 +98,7 @@ Public Class MyUser
         End Try
 
         If SU.Result Then
-            Dim AT As String = "User"
-            Dim AD As String = UserName & " Just Log into."
-
-            MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
+            MyActivity.Create_Activity(UserName, "User", UserName, UserName & " Just Log into.", dbcs, "Information")
         End If
 
         Return SU
@@ -172,10 +166,7 @@ Public Class MyUser
 
 
         If SU.Result Then
-            Dim AT As String = "User"
-            Dim AD As String = UserName & " Just edited profile."
-
-            MyActivity.Create_Activity(UserName, AT, UserName, AD, dbcs, "Information")
+            MyActivity.Create_Activity(UserName, "User", UserName, UserName & " Just edited profile.", dbcs, "Information")
         End If
 
 
