@@ -55,29 +55,29 @@ Public Class ForumBoard
     Public Shared Function NEWForumBoardId(ByVal DBCS As String) As String
         Dim MyValue As String
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
 
         MyValue = BelveTec.GetRandomNumber(10000000, 99999999)
         'Validate not Exist
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT * FROM table_ForumBoard where Board_Id=@Board_Id"
-        MyCommandA.Parameters.AddWithValue("@Board_Id", Trim(MyValue))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT * FROM table_ForumBoard where Board_Id=@Board_Id"
+        MyCommand.Parameters.AddWithValue("@Board_Id", Trim(MyValue))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             MyValue = NEWForumBoardId(DBCS)
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return MyValue
     End Function
 
     Public Shared Function Create_Board(ByVal BoardName As String, ByVal Description As String, ByVal UserID As String, ByVal WorkGroupID As Long, ByVal DBCS As String) As StructureForumBoard
         Dim My_Structure As StructureForumBoard
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
         My_Structure = Nothing
@@ -111,13 +111,12 @@ Public Class ForumBoard
             Return My_Structure
         End If
 
-        '>>>>>>>>create forum board
         ' Create a new Board
         Dim Board_Id As String = NEWForumBoardId(DBCS)
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand
-        MyConnectionW.Open()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyConnection.Open()
         MyCommand.CommandText = "insert into table_ForumBoard (Board_ID,  Boardname, Description, userID, WorkGroupID, CreateDate) values(@Board_ID, @BoardName, @Description, @UserID, @WorkGroupID, @CreateDate)"
         MyCommand.Parameters.AddWithValue("@Board_ID", Board_Id)
         MyCommand.Parameters.AddWithValue("@BoardName", BoardName)
@@ -131,11 +130,11 @@ Public Class ForumBoard
             My_Structure.Board_Id = Board_Id
             My_Structure.BoardName = BoardName
             Myreader.Close()
-            MyConnectionW.Close()
+            MyConnection.Close()
         Catch ex As Exception
             My_Structure.Result = False
             My_Structure.My_Error_message = "Failed to Create Board.. " & vbNewLine & ex.Message
-            MyConnectionW.Close()
+            MyConnection.Close()
         End Try
 
         Return My_Structure
@@ -144,14 +143,14 @@ Public Class ForumBoard
     Public Shared Function ForumBoardDetails(ByVal Board_id As Long, ByVal DBCS As String) As StructureForumBoard
         Dim My_Structure As StructureForumBoard
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT * FROM table_ForumBoard where Board_Id=@Board_Id"
-        MyCommandA.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT * FROM table_ForumBoard where Board_Id=@Board_Id"
+        MyCommand.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             Myreader.Read()
             My_Structure.Result = True
@@ -168,7 +167,7 @@ Public Class ForumBoard
             My_Structure.Result = False
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return My_Structure
     End Function
@@ -177,19 +176,19 @@ Public Class ForumBoard
         Dim My_Structure As StructureForumBoard
         Dim My_List As New List(Of StructureForumBoard)
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT TBB.Board_id, TBB.[BoardName], TBB.[Description] "
-        MyCommandA.CommandText &= "FROM [Table_ForumBoard] TBB "
-        MyCommandA.CommandText &= "left join Table_ForumBoardUser TBBU on TBBU.Board_id= TBB.Board_id "
-        MyCommandA.CommandText &= "WHERE (TBB.[UserID] =@UserID) or (TBBU.[UserID] =@UserID)"
-        MyCommandA.CommandText &= "Group By TBB.Board_id, TBB.[BoardName], TBB.[Description] "
-        MyCommandA.CommandText &= " ORDER BY TBB.[BoardName]"
-        MyCommandA.Parameters.AddWithValue("@UserID", CStr(Userid))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT TBB.Board_id, TBB.[BoardName], TBB.[Description] "
+        MyCommand.CommandText &= "FROM [Table_ForumBoard] TBB "
+        MyCommand.CommandText &= "left join Table_ForumBoardUser TBBU on TBBU.Board_id= TBB.Board_id "
+        MyCommand.CommandText &= "WHERE (TBB.[UserID] =@UserID) or (TBBU.[UserID] =@UserID)"
+        MyCommand.CommandText &= "Group By TBB.Board_id, TBB.[BoardName], TBB.[Description] "
+        MyCommand.CommandText &= " ORDER BY TBB.[BoardName]"
+        MyCommand.Parameters.AddWithValue("@UserID", CStr(Userid))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             Do While Myreader.Read()
                 My_Structure = Nothing
@@ -201,20 +200,20 @@ Public Class ForumBoard
             Loop
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return My_List
     End Function
 
     Public Shared Function ForumBoard_UpdateWorkGroup(ByVal Board_Id As Long, ByVal WorkGroupID As Long, ByVal dbcs As String) As StructureForumBoard
         Dim My_Structure As New StructureForumBoard
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
 
-        MyConnectionW = New SqlConnection(dbcs)
-        MyCommand = MyConnectionW.CreateCommand
-        MyConnectionW.Open()
+        MyConnection = New SqlConnection(dbcs)
+        MyCommand = MyConnection.CreateCommand
+        MyConnection.Open()
 
         MyCommand.CommandText = "Update Table_ForumBoard set WorkGroupID=@WorkGroupID where Board_Id=@Board_Id"
         MyCommand.Parameters.AddWithValue("@WorkGroupID", CStr(WorkGroupID))
@@ -222,14 +221,14 @@ Public Class ForumBoard
         Try
             Myreader = MyCommand.ExecuteReader()
             Myreader.Close()
-            MyConnectionW.Close()
+            MyConnection.Close()
             My_Structure.Result = True
             My_Structure.My_Error_message = "Successfully Updated."
         Catch ex As Exception
             My_Structure.Result = False
             My_Structure.My_Error_message = "Failed to Updated."
             My_Structure.Sys_Error_message = ex.Message
-            MyConnectionW.Close()
+            MyConnection.Close()
             Return My_Structure
         End Try
         Return My_Structure
@@ -238,22 +237,22 @@ Public Class ForumBoard
     Public Shared Function NEWForumBoardUserId(ByVal DBCS As String) As String
         Dim MyValue As String
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
 
         MyValue = BelveTec.GetRandomNumber(10000000, 99999999)
         'Validate not Exist
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT * FROM table_ForumBoardUser where Id=@Id"
-        MyCommandA.Parameters.AddWithValue("@Id", Trim(MyValue))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT * FROM table_ForumBoardUser where Id=@Id"
+        MyCommand.Parameters.AddWithValue("@Id", Trim(MyValue))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             MyValue = NEWForumBoardUserId(DBCS)
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return MyValue
     End Function
@@ -261,15 +260,15 @@ Public Class ForumBoard
     Public Shared Function ForumBoardUserDetails(ByVal Board_id As Long, ByVal userId As Long, ByVal DBCS As String) As StructureForumBoardUser
         Dim My_Structure As StructureForumBoardUser
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT * FROM table_ForumBoardUser where (Board_Id=@Board_Id) and (userID=@userID)"
-        MyCommandA.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
-        MyCommandA.Parameters.AddWithValue("@userID", Trim(userId))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT * FROM table_ForumBoardUser where (Board_Id=@Board_Id) and (userID=@userID)"
+        MyCommand.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
+        MyCommand.Parameters.AddWithValue("@userID", Trim(userId))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             Myreader.Read()
             My_Structure.Result = True
@@ -281,7 +280,7 @@ Public Class ForumBoard
             My_Structure.Result = False
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return My_Structure
     End Function
@@ -290,14 +289,14 @@ Public Class ForumBoard
         Dim My_List As New List(Of StructureForumBoardUser)
         Dim My_Structure As StructureForumBoardUser
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand()
-        MyCommandA.CommandText = "SELECT * FROM table_ForumBoardUser left join table_user on table_ForumBoardUser.userid= table_user.userID where (Board_Id=@Board_Id)"
-        MyCommandA.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand()
+        MyCommand.CommandText = "SELECT * FROM table_ForumBoardUser left join table_user on table_ForumBoardUser.userid= table_user.userID where (Board_Id=@Board_Id)"
+        MyCommand.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             Do While Myreader.Read()
                 My_Structure = Nothing
@@ -313,39 +312,39 @@ Public Class ForumBoard
             Loop
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
         Return My_List
     End Function
 
     Public Shared Function ForumBoardUser_ADD(ByVal Board_id As Long, ByVal userId As Long, ByVal status As ForumBoardUserStatusEnum, ByVal DBCS As String) As StructureForumBoardUser
         Dim My_Structure As StructureForumBoardUser
 
-        Dim My_Structure_Temp As StructureForumBoardUser
-        My_Structure_Temp = ForumBoardUserDetails(Board_id, userId, DBCS)
-        Dim MyNewValue As Long = NEWForumBoardUserId(DBCS)
+        Dim CurrentBoardUser As StructureForumBoardUser
+        CurrentBoardUser = ForumBoardUserDetails(Board_id, userId, DBCS)
+        Dim newid As Long = NEWForumBoardUserId(DBCS)
 
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand
-        If My_Structure_Temp.Result = False Then
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        If CurrentBoardUser.Result = False Then
             MyCommand.CommandText = "insert into table_ForumBoardUser (id, Board_Id, UserId, Status) values(@id, @Board_Id, @UserId, @Status)"
-            MyCommand.Parameters.AddWithValue("@id", CStr(MyNewValue))
+            MyCommand.Parameters.AddWithValue("@id", CStr(newid))
             MyCommand.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
             MyCommand.Parameters.AddWithValue("@UserId", Trim(userId))
             MyCommand.Parameters.AddWithValue("@Status", status.ToString())
         Else
             MyCommand.CommandText = "update table_ForumBoardUser set Status=@Status where id=@id"
             MyCommand.Parameters.AddWithValue("@Status", status.ToString())
-            MyCommand.Parameters.AddWithValue("@id", If(My_Structure_Temp.ID, ""))
+            MyCommand.Parameters.AddWithValue("@id", If(CurrentBoardUser.ID, ""))
         End If
-        MyConnectionW.Open()
+        MyConnection.Open()
         Myreader = MyCommand.ExecuteReader()
         If Myreader.RecordsAffected > 0 Then
             My_Structure.Result = True
-            My_Structure.ID = If(My_Structure_Temp.Result, My_Structure_Temp.ID, CStr(MyNewValue))
+            My_Structure.ID = If(CurrentBoardUser.Result, CurrentBoardUser.ID, CStr(newid))
             My_Structure.Board_Id = Board_id
             My_Structure.UserID = userId
             My_Structure.Status = status
@@ -353,7 +352,7 @@ Public Class ForumBoard
             My_Structure.Result = False
         End If
         Myreader.Close()
-        MyConnectionW.Close()
+        MyConnection.Close()
 
         Return My_Structure
     End Function
@@ -361,32 +360,32 @@ Public Class ForumBoard
     Public Shared Function ForumBoardUser_Remove(ByVal Board_id As Long, ByVal userId As Long, ByVal DBCS As String) As StructureForumBoardUser
         Dim My_Structure As StructureForumBoardUser
 
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
         MyCommand.CommandText = "delete from table_ForumBoardUser where (Board_Id=@Board_Id) and (userID=@userID)"
         MyCommand.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
         MyCommand.Parameters.AddWithValue("@userID", Trim(userId))
-        MyConnectionW.Open()
+        MyConnection.Open()
         Myreader = MyCommand.ExecuteReader()
         My_Structure.Result = True
         Myreader.Close()
-        MyConnectionW.Close()
+        MyConnection.Close()
 
         Return My_Structure
     End Function
 
     Public Shared Function ForumBoardStatus_Update(ByVal NewForumBoardStatusDetails As StructureForumBoard, ByVal DBCS As String) As StructureForumBoard
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand
-        MyConnectionW.Open()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyConnection.Open()
 
         MyCommand.CommandText = "Update [Table_ForumBoard] set Status=@Status, StatusLockedByWebAdmin=@StatusLockedByWebAdmin, StatusLockedByOwner=@StatusLockedByOwner where Board_Id=@Board_Id"
         MyCommand.Parameters.AddWithValue("@Status", NewForumBoardStatusDetails.Status.ToString())
@@ -400,7 +399,7 @@ Public Class ForumBoard
             NewForumBoardStatusDetails.Result = False
         End If
         Myreader.Close()
-        MyConnectionW.Close()
+        MyConnection.Close()
 
         Return NewForumBoardStatusDetails
     End Function
@@ -408,13 +407,13 @@ Public Class ForumBoard
     Public Shared Function ForumBoard_Delete(ByVal Board_id As Long, ByVal DBCS As String) As StructureForumBoardUser
         Dim My_Structure As StructureForumBoardUser
 
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand
-        MyConnectionW.Open()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyConnection.Open()
         MyCommand.Parameters.AddWithValue("@Board_Id", Trim(Board_id))
 
         MyCommand.CommandText = "delete FROM table_ForumBoardUser where (Board_Id=@Board_Id)"
@@ -430,7 +429,7 @@ Public Class ForumBoard
         Myreader = MyCommand.ExecuteReader()
         Myreader.Close()
 
-        MyConnectionW.Close()
+        MyConnection.Close()
 
         Return My_Structure
     End Function

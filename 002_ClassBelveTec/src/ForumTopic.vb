@@ -39,29 +39,29 @@ Public Class ForumTopic
     Public Shared Function NEWTopicId(ByVal DBCS As String) As String
         Dim MyValue As String
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
 
         MyValue = BelveTec.GetRandomNumber(10000000, 99999999)
         'Validate not Exist
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT * FROM table_Forumtopic where Topic_Id=@Topic_Id"
-        MyCommandA.Parameters.AddWithValue("@Topic_Id", Trim(MyValue))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT * FROM table_Forumtopic where Topic_Id=@Topic_Id"
+        MyCommand.Parameters.AddWithValue("@Topic_Id", Trim(MyValue))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             MyValue = NEWTopicId(DBCS)
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return MyValue
     End Function
 
     Public Shared Function Create_Topic(ByVal Heading As String, ByVal Body As String, ByVal UserID As String, ByVal Forum_ID As String, ByVal visibleTo As TopicVisibleToEnum, ByVal tag As String, ByVal DBCS As String) As StructureTopic
         Dim My_Structure As StructureTopic
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
         My_Structure = Nothing
@@ -78,11 +78,10 @@ Public Class ForumTopic
             Return My_Structure
         End If
 
-        '>>>>>>>create Topic
         Dim Topic_ID As String = NEWTopicId(DBCS)
-        MyConnectionW = New SqlConnection(DBCS)
+        MyConnection = New SqlConnection(DBCS)
 
-        MyCommand = MyConnectionW.CreateCommand
+        MyCommand = MyConnection.CreateCommand
         MyCommand.CommandText = "insert into table_ForumTopic (topic_ID, heading, body, userID, postdate, Forum_ID, VisibleTo, tag) values(@topic_ID, @heading, @body, @userID, @postdate, @Forum_ID, @VisibleTo, @tag)"
         MyCommand.Parameters.AddWithValue("@topic_ID", Topic_ID)
         MyCommand.Parameters.AddWithValue("@heading", Heading.Trim)
@@ -93,19 +92,19 @@ Public Class ForumTopic
         MyCommand.Parameters.AddWithValue("@VisibleTo", visibleTo.ToString())
         MyCommand.Parameters.AddWithValue("@tag", If(tag, ""))
         Try
-            MyConnectionW.Open()
+            MyConnection.Open()
             Myreader = MyCommand.ExecuteReader()
             My_Structure.Result = True
             My_Structure.Topic_ID = Topic_ID
             My_Structure.Heading = Heading
             My_Structure.Forum_ID = Forum_ID
             Myreader.Close()
-            MyConnectionW.Close()
+            MyConnection.Close()
         Catch ex As Exception
             My_Structure.Result = False
             My_Structure.My_Error_message = "Failed to submit topic."
             My_Structure.Sys_Error_message = ex.Message
-            MyConnectionW.Close()
+            MyConnection.Close()
         End Try
 
         Return My_Structure
@@ -114,14 +113,14 @@ Public Class ForumTopic
     Public Shared Function Get_TopicDetails(ByVal Topic_ID As String, ByVal DBCS As String) As StructureTopic
         Dim My_Structure As StructureTopic
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "select *, CONVERT(VARCHAR(19), table_Forumtopic.PostDate, 120) AS PostDateF from table_Forumtopic LEFT JOIN table_USER ON table_Forumtopic.UserID=table_USER.UserID where table_Forumtopic.Topic_ID=@Topic_ID"
-        MyCommandA.Parameters.AddWithValue("@Topic_ID", If(Topic_ID, ""))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "select *, CONVERT(VARCHAR(19), table_Forumtopic.PostDate, 120) AS PostDateF from table_Forumtopic LEFT JOIN table_USER ON table_Forumtopic.UserID=table_USER.UserID where table_Forumtopic.Topic_ID=@Topic_ID"
+        MyCommand.Parameters.AddWithValue("@Topic_ID", If(Topic_ID, ""))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         Try
             If Myreader.HasRows Then
                 Myreader.Read()
@@ -140,7 +139,7 @@ Public Class ForumTopic
             End If
         Finally
             Myreader.Close()
-            MyConnectionA.Close()
+            MyConnection.Close()
         End Try
 
         Return My_Structure
@@ -149,14 +148,14 @@ Public Class ForumTopic
     Public Shared Function TopicCountByForum(ByVal Forum_ID As String, ByVal DBCS As String) As BelveTec.StructureResult
         Dim My_Structure As BelveTec.StructureResult
         Dim Myreader As SqlDataReader
-        Dim MyConnectionA As SqlConnection
-        Dim MyCommandA As SqlCommand
-        MyConnectionA = New SqlConnection(DBCS)
-        MyCommandA = MyConnectionA.CreateCommand
-        MyCommandA.CommandText = "SELECT count(*) as topiccount FROM table_Forumtopic where Forum_ID=@Forum_ID"
-        MyCommandA.Parameters.AddWithValue("@Forum_ID", Trim(Forum_ID))
-        MyConnectionA.Open()
-        Myreader = MyCommandA.ExecuteReader()
+        Dim MyConnection As SqlConnection
+        Dim MyCommand As SqlCommand
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand
+        MyCommand.CommandText = "SELECT count(*) as topiccount FROM table_Forumtopic where Forum_ID=@Forum_ID"
+        MyCommand.Parameters.AddWithValue("@Forum_ID", Trim(Forum_ID))
+        MyConnection.Open()
+        Myreader = MyCommand.ExecuteReader()
         If Myreader.HasRows Then
             Myreader.Read()
             My_Structure.OutPutString = Myreader("topiccount")
@@ -165,7 +164,7 @@ Public Class ForumTopic
             My_Structure.Result = False
         End If
         Myreader.Close()
-        MyConnectionA.Close()
+        MyConnection.Close()
 
         Return My_Structure
     End Function
@@ -174,21 +173,21 @@ Public Class ForumTopic
         Dim My_Structure As StructureTopic
 
 
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
         My_Structure = Nothing
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand()
         MyCommand.CommandText = "Update table_Forumtopic set VisibleTo=@VisibleTo where Topic_ID=@Topic_ID"
         MyCommand.Parameters.AddWithValue("@VisibleTo", VisibleTo.ToString)
         MyCommand.Parameters.AddWithValue("@Topic_ID", If(Topic_ID, ""))
-        MyConnectionW.Open()
+        MyConnection.Open()
         Try
             Myreader = MyCommand.ExecuteReader()
             Myreader.Close()
-            MyConnectionW.Close()
+            MyConnection.Close()
             My_Structure.Result = True
         Catch ex As Exception
             My_Structure.Result = False
@@ -206,21 +205,21 @@ Public Class ForumTopic
         Dim My_Structure As StructureTopic
 
 
-        Dim MyConnectionW As SqlConnection
+        Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim Myreader As SqlDataReader
         My_Structure = Nothing
 
-        MyConnectionW = New SqlConnection(DBCS)
-        MyCommand = MyConnectionW.CreateCommand()
+        MyConnection = New SqlConnection(DBCS)
+        MyCommand = MyConnection.CreateCommand()
         MyCommand.CommandText = "Update table_Forumtopic set status=@status where Topic_ID=@Topic_ID"
         MyCommand.Parameters.AddWithValue("@status", Status.ToString)
         MyCommand.Parameters.AddWithValue("@Topic_ID", If(Topic_ID, ""))
-        MyConnectionW.Open()
+        MyConnection.Open()
         Try
             Myreader = MyCommand.ExecuteReader()
             Myreader.Close()
-            MyConnectionW.Close()
+            MyConnection.Close()
             My_Structure.Result = True
         Catch ex As Exception
             My_Structure.Result = False
