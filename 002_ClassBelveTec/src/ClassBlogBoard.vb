@@ -14,7 +14,7 @@ Public Class BlogBoard
         Dim MyCommand As SqlCommand
         Dim MyReader As SqlDataReader
         ' Ids are random eight-digit numbers drawn between 10000000 and 99999999, kept as text.
-        My_ID = "" & BelveTec.GetRandomNumber(10000000, 99999999)
+        My_ID = BelveTec.GetRandomNumber(10000000, 99999999)
         MyConnection = New SqlConnection(DBCS)
         MyCommand = MyConnection.CreateCommand
         MyCommand.CommandText = "SELECT * FROM table_BlogBoard where Board_Id='" & Trim(My_ID) & "'"
@@ -35,7 +35,7 @@ Public Class BlogBoard
         Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim MyReader As SqlDataReader
-        My_ID = "" & BelveTec.GetRandomNumber(10000000, 99999999)
+        My_ID = BelveTec.GetRandomNumber(10000000, 99999999)
         MyConnection = New SqlConnection(DBCS)
         MyCommand = MyConnection.CreateCommand
         MyCommand.CommandText = "SELECT * FROM table_BlogBoardUser where Id='" & Trim(My_ID) & "'"
@@ -258,7 +258,7 @@ Public Class BlogBoard
         Dim Result As New StructureBlogBoardUser
         ' The existing row decides between insert and update, so a board and user pair keeps a
         ' single row and a new status replaces the old one.
-        Dim CurrentDBCSQuestion As StructureBlogBoardUser = BlogBoardUserDetails(Board_id, userId, DBCS)
+        Dim CurrentBoardUser As StructureBlogBoardUser = BlogBoardUserDetails(Board_id, userId, DBCS)
         Dim MyConnection As SqlConnection
         Dim MyCommand As SqlCommand
         Dim MyReader As SqlDataReader
@@ -266,12 +266,12 @@ Public Class BlogBoard
         newid = NEWBlogBoardUserId(DBCS)
         MyConnection = New SqlConnection(DBCS)
         MyCommand = MyConnection.CreateCommand
-        If CurrentDBCSQuestion.Result = False Then
+        If CurrentBoardUser.Result = False Then
             ' The status is stored as its enum name, such as "Editor" or "Blocked", which the
             ' readers turn back into the enum with a case-insensitive parse.
             MyCommand.CommandText = "insert into table_BlogBoardUser (id, Board_Id, UserId, Status) values('" & newid & "', '" & Trim(Board_id) & "', '" & Trim(userId) & "', '" & status.ToString & "')"
         Else
-            MyCommand.CommandText = "update table_BlogBoardUser set Status='" & status.ToString & "' where id='" & CurrentDBCSQuestion.ID & "'"
+            MyCommand.CommandText = "update table_BlogBoardUser set Status='" & status.ToString & "' where id='" & CurrentBoardUser.ID & "'"
         End If
         MyConnection.Open()
         MyReader = MyCommand.ExecuteReader()
@@ -279,7 +279,7 @@ Public Class BlogBoard
         ' Result False.
         If MyReader.RecordsAffected > 0 Then
             Result.Result = True
-            Result.ID = If(CurrentDBCSQuestion.Result, CurrentDBCSQuestion.ID, CStr(newid))
+            Result.ID = If(CurrentBoardUser.Result, CurrentBoardUser.ID, CStr(newid))
             Result.Board_Id = Board_id
             Result.UserID = userId
             Result.Status = status

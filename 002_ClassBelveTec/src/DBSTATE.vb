@@ -15,17 +15,17 @@ Public Class Tag
         Dim NewId As String
         NewId = BelveTec.GetRandomNumber(10000000, 99999999)
 
-        Dim dbcs1 As New SqlConnection(dbcs)
-        Dim comm1 As SqlCommand = dbcs1.CreateCommand()
+        Dim cn As New SqlConnection(dbcs)
+        Dim cmd As SqlCommand = cn.CreateCommand()
 
-        comm1.CommandText = "SELECT * FROM Table_Tag where TagId='" & Trim(NewId) & "'"
-        dbcs1.Open()
-        Dim reader As SqlDataReader = comm1.ExecuteReader()
+        cmd.CommandText = "SELECT * FROM Table_Tag where TagId='" & Trim(NewId) & "'"
+        cn.Open()
+        Dim reader As SqlDataReader = cmd.ExecuteReader()
         If reader.HasRows Then
             NewId = NewTagId(dbcs)
         End If
         reader.Close()
-        dbcs1.Close()
+        cn.Close()
 
         Return NewId
     End Function

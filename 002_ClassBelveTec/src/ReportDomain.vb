@@ -10,19 +10,19 @@ Imports System.IO
 Public Class ReportDomain
 
     Public Shared Function Reportdoamin(ByVal domain As String, ByVal DBversion As String) As Boolean
-        Dim request_Upcoming As HttpWebRequest = WebRequest.Create("http://service.example/API/v3/RegisterDomain.aspx")
-        request_Upcoming.Headers.Add("domain", domain)
-        request_Upcoming.Headers.Add("DBversion", DBversion)
-        request_Upcoming.Method = "GET"
-        request_Upcoming.ContentType = "application/x-www-form-urlencoded"
-        Dim content_Upcoming As String
+        Dim request As HttpWebRequest = WebRequest.Create("http://service.example/API/v3/RegisterDomain.aspx")
+        request.Headers.Add("domain", domain)
+        request.Headers.Add("DBversion", DBversion)
+        request.Method = "GET"
+        request.ContentType = "application/x-www-form-urlencoded"
+        Dim content As String
         Try
-            Dim response_Upcoming As HttpWebResponse = request_Upcoming.GetResponse
-            Dim sr_Upcoming As New StreamReader(response_Upcoming.GetResponseStream)
-            content_Upcoming = sr_Upcoming.ReadToEnd
-            sr_Upcoming.Close()
+            Dim response As HttpWebResponse = request.GetResponse
+            Dim sr As New StreamReader(response.GetResponseStream)
+            content = sr.ReadToEnd
+            sr.Close()
         Catch ex As Exception
-            content_Upcoming = ""
+            content = ""
         End Try
 
     End Function

@@ -134,15 +134,15 @@ Public Class UserChat
     ''' </summary>
     Public Shared Function UserChat_Create(ByVal First_userId As String, ByVal second_Userid As String, ByVal dbcs As String) As StructureUserChat
         Dim strDetails As StructureUserChat
-        Dim CahtId As String
-        CahtId = NewChatId(dbcs)
+        Dim ChatId As String
+        ChatId = NewChatId(dbcs)
 
         Dim Sqlca As New SqlClient.SqlConnection(dbcs)
         Dim Cmd As SqlClient.SqlCommand = Sqlca.CreateCommand
         Sqlca.Open()
         ' The id is concatenated and the user ids are parameters. A null user id is sent as an
         ' empty string.
-        Cmd.CommandText = "Insert Into Table_userChat (chatId, First_UserId, second_userid, status) values('" & CahtId & "', @First_UserId, @Second_UserId, '" & ChatStatus.Active.ToString & "')"
+        Cmd.CommandText = "Insert Into Table_userChat (chatId, First_UserId, second_userid, status) values('" & ChatId & "', @First_UserId, @Second_UserId, '" & ChatStatus.Active.ToString & "')"
         Cmd.Parameters.AddWithValue("@First_UserId", If(First_userId, ""))
         Cmd.Parameters.AddWithValue("@Second_UserId", If(second_Userid, ""))
         Dim Rs As SqlClient.SqlDataReader
@@ -153,7 +153,7 @@ Public Class UserChat
             Sqlca.Close()
 
             strDetails.Result = True
-            strDetails.ChatId = CahtId
+            strDetails.ChatId = ChatId
             strDetails.First_UserID = First_userId
             strDetails.Second_UserID = second_Userid
             strDetails.Status = ChatStatus.Active

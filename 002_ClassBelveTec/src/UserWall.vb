@@ -134,7 +134,7 @@ Public Class UserWall
     ''' </summary>
     Public Shared Function UserWall_Set_Fetured(ByVal WallID As Long, ByVal featured As Boolean, ByVal DBCS As String) As StructureUserWall
 
-        Dim msvalue As StructureUserWall
+        Dim TempReturn As StructureUserWall
         Dim DBConnection As New Data.SqlClient.SqlConnection(DBCS)
         Dim DBCommand As Data.SqlClient.SqlCommand = DBConnection.CreateCommand
         DBConnection.Open()
@@ -147,7 +147,7 @@ Public Class UserWall
         Finally
             DBConnection.Close()
         End Try
-        Return (msvalue)
+        Return TempReturn
 
     End Function
 
@@ -195,7 +195,7 @@ Public Class UserWall
     ''' an error. The default structure is returned either way.
     ''' </summary>
     Public Shared Function UserWall_Delete(ByVal WallID As Long, ByVal DBCS As String) As StructureUserWall
-        Dim msvalue As StructureUserWall
+        Dim TempReturn As StructureUserWall
 
         Dim DBConnection As New Data.SqlClient.SqlConnection(DBCS)
         Dim DBCommand As Data.SqlClient.SqlCommand = DBConnection.CreateCommand
@@ -208,7 +208,7 @@ Public Class UserWall
         Finally
             DBConnection.Close()
         End Try
-        Return (msvalue)
+        Return TempReturn
     End Function
 
 End Class

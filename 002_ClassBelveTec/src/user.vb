@@ -158,7 +158,7 @@ Public Class User
                     Dim cn As New SqlClient.SqlConnection(dbcs)
                     Dim cmd As SqlClient.SqlCommand
                     cmd = cn.CreateCommand
-                    cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVcode, JoinDate, LastLogInDate) values('" & NewId & "', @UserName, @RoutUserName, @Password,'" & UserType.ToString & "', @Email, '" & BelveTec.GetRandomNumber("10000000", "99999999") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "')"
+                    cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVcode, JoinDate, LastLogInDate) values('" & NewId & "', @UserName, @RoutUserName, @Password,'" & UserType.ToString & "', @Email, '" & BelveTec.GetRandomNumber(10000000, 99999999) & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "')"
                     cmd.Parameters.AddWithValue("@UserName", UserName)
                     cmd.Parameters.AddWithValue("@RoutUserName", RoutUserName)
                     cmd.Parameters.AddWithValue("@Password", BelveTec.HashPassword(If(Password, "")))
@@ -242,7 +242,7 @@ Public Class User
             Dim cn As New SqlClient.SqlConnection(dbcs)
             Dim cmd As SqlClient.SqlCommand
             cmd = cn.CreateCommand
-            cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVerified, EmailVcode, JoinDate, LastLogInDate, Facebook_ID, Twitter_ID) values('" & NewId & "', @UserName, @RoutUserName, @Password,'" & UserType.Member.ToString & "', @Email, 'Yes', '" & BelveTec.GetRandomNumber("10000000", "99999999") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', @Facebook_ID, @Twitter_ID)"
+            cmd.CommandText = "insert into table_user (UserID, UserName, Routusername, Password, UserType, Email, EmailVerified, EmailVcode, JoinDate, LastLogInDate, Facebook_ID, Twitter_ID) values('" & NewId & "', @UserName, @RoutUserName, @Password,'" & UserType.Member.ToString & "', @Email, 'Yes', '" & BelveTec.GetRandomNumber(10000000, 99999999) & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', '" & Now.ToString("yyyy-MM-ddTHH:mm:ss") & "', @Facebook_ID, @Twitter_ID)"
             cmd.Parameters.AddWithValue("@UserName", UserName)
             cmd.Parameters.AddWithValue("@RoutUserName", RoutUserName)
             cmd.Parameters.AddWithValue("@Password", BelveTec.HashPassword(BelveTec.NewPassword()))
