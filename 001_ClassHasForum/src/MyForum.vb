@@ -89,7 +89,7 @@ Public Class MyForum
         MyActivity.Create_Activity(UserName, "Forum", ForumRoutHeading, "New Forum Created by " & UserName, DBCS, "Information")
         ' The wall post links to the new forum by its route and uses the untrimmed forum name as
         ' its heading.
-        MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, forumName, Drescption, "~/forum/" & ForumRoutHeading, "", UserName, 0, DBCS)
+        MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, forumName, Drescption, "~/forum/" & ForumRoutHeading, "", UserName, MyUserWall.UserWallVisibleToEnum.EveryOne, DBCS)
         Return MYReturn
     End Function
 

@@ -126,7 +126,7 @@ Public Class MyTopic
 
 
             'updating wall after new topic created.
-            MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, heading, body, "~/topic/" & TopicRoutHeading, "", username, 0, DBCS)
+            MyUserWall.Set_wallDetails(MyUserWall.UserWallTypeEnum.TextWithHeading, heading, body, "~/topic/" & TopicRoutHeading, "", username, MyUserWall.UserWallVisibleToEnum.EveryOne, DBCS)
 
 
         End If
